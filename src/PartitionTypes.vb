@@ -1,0 +1,529 @@
+Imports System.Runtime.InteropServices
+
+Friend Module PartitionTypes
+	Private Function LookupPartitionType(ByVal typeGuid As Guid) As String
+		' Keys are compared in upper-case hyphenated form. An unknown GUID returns String.Empty,
+		' which HasPartitionType and GetPartitionTypeOrGuid depend on.
+		Dim sDisk As String = typeGuid.ToString.ToUpper
+		Select Case sDisk
+			Case ResourceDecoder.GetString(1984640239) : Return ResourceDecoder.GetString(1984639669)
+			Case ResourceDecoder.GetString(1984640194) : Return ResourceDecoder.GetString(1984639658)
+			Case ResourceDecoder.GetString(1984640021) : Return ResourceDecoder.GetString(1984639638)
+			Case ResourceDecoder.GetString(1984640104) : Return ResourceDecoder.GetString(1984639737)
+			Case ResourceDecoder.GetString(1984640067) : Return ResourceDecoder.GetString(1984639721)
+			Case ResourceDecoder.GetString(1984640918) : Return ResourceDecoder.GetString(1984639703)
+			Case ResourceDecoder.GetString(1984641950) : Return ResourceDecoder.GetString(1984639544)
+			Case ResourceDecoder.GetString(1984641099) : Return ResourceDecoder.GetString(1984639523)
+			Case ResourceDecoder.GetString(1984641001) : Return ResourceDecoder.GetString(1984639605)
+			Case ResourceDecoder.GetString(1984640828) : Return ResourceDecoder.GetString(1984639584)
+			Case ResourceDecoder.GetString(1984640791) : Return ResourceDecoder.GetString(1984639575)
+			Case ResourceDecoder.GetString(1984640874) : Return ResourceDecoder.GetString(1984638386)
+			Case ResourceDecoder.GetString(1984640701) : Return ResourceDecoder.GetString(1984638369)
+			Case ResourceDecoder.GetString(1984640656) : Return ResourceDecoder.GetString(1984638354)
+			Case ResourceDecoder.GetString(1984641561) : Return ResourceDecoder.GetString(1984638462)
+			Case ResourceDecoder.GetString(1984641988) : Return ResourceDecoder.GetString(1984638437)
+			Case ResourceDecoder.GetString(1984640747) : Return ResourceDecoder.GetString(1984638422)
+			Case ResourceDecoder.GetString(1984641644) : Return ResourceDecoder.GetString(1984638407)
+			Case ResourceDecoder.GetString(1984640574) : Return ResourceDecoder.GetString(1984638259)
+			Case ResourceDecoder.GetString(1984640283) : Return ResourceDecoder.GetString(1984638237)
+			Case ResourceDecoder.GetString(1984642033) : Return ResourceDecoder.GetString(1984638216)
+			Case ResourceDecoder.GetString(1984640410) : Return ResourceDecoder.GetString(1984638331)
+			Case ResourceDecoder.GetString(1984640366) : Return ResourceDecoder.GetString(1984638310)
+			Case ResourceDecoder.GetString(1984640321) : Return ResourceDecoder.GetString(1984638296)
+			Case ResourceDecoder.GetString(1984640493) : Return ResourceDecoder.GetString(1984638275)
+			Case ResourceDecoder.GetString(1984641823) : Return ResourceDecoder.GetString(1984638133)
+			Case ResourceDecoder.GetString(1984641906) : Return ResourceDecoder.GetString(1984638120)
+			Case ResourceDecoder.GetString(1984641861) : Return ResourceDecoder.GetString(1984638310)
+			Case ResourceDecoder.GetString(1984640448) : Return ResourceDecoder.GetString(1984638275)
+			Case ResourceDecoder.GetString(1984641779) : Return ResourceDecoder.GetString(1984638115)
+			Case ResourceDecoder.GetString(1984641688) : Return ResourceDecoder.GetString(1984638092)
+			Case ResourceDecoder.GetString(1984640529) : Return ResourceDecoder.GetString(1984638197)
+			Case ResourceDecoder.GetString(1984640612) : Return ResourceDecoder.GetString(1984638182)
+			Case ResourceDecoder.GetString(1984639423) : Return ResourceDecoder.GetString(1984638160)
+			Case ResourceDecoder.GetString(1984641734) : Return ResourceDecoder.GetString(1984638002)
+			Case ResourceDecoder.GetString(1984639378) : Return ResourceDecoder.GetString(1984637979)
+			Case ResourceDecoder.GetString(1984639461) : Return ResourceDecoder.GetString(1984637958)
+			Case ResourceDecoder.GetString(1984639288) : Return ResourceDecoder.GetString(1984638065)
+			Case ResourceDecoder.GetString(1984639251) : Return ResourceDecoder.GetString(1984638044)
+			Case ResourceDecoder.GetString(1984639334) : Return ResourceDecoder.GetString(1984638025)
+			Case ResourceDecoder.GetString(1984639161) : Return ResourceDecoder.GetString(1984638900)
+			Case ResourceDecoder.GetString(1984639116) : Return ResourceDecoder.GetString(1984638880)
+			Case ResourceDecoder.GetString(1984639207) : Return ResourceDecoder.GetString(1984638856)
+			Case ResourceDecoder.GetString(1984639034) : Return ResourceDecoder.GetString(1984638970)
+			Case ResourceDecoder.GetString(1984638989) : Return ResourceDecoder.GetString(1984638956)
+			Case ResourceDecoder.GetString(1984639072) : Return ResourceDecoder.GetString(1984638950)
+			Case ResourceDecoder.GetString(1984639931) : Return ResourceDecoder.GetString(1984638928)
+			Case ResourceDecoder.GetString(1984639886) : Return ResourceDecoder.GetString(1984638778)
+			Case ResourceDecoder.GetString(1984639969) : Return ResourceDecoder.GetString(1984638753)
+			Case ResourceDecoder.GetString(1984639796) : Return ResourceDecoder.GetString(1984638735)
+			Case ResourceDecoder.GetString(1984639759) : Return ResourceDecoder.GetString(1984638837)
+			Case ResourceDecoder.GetString(1984639842) : Return ResourceDecoder.GetString(1984638813)
+			Case ResourceDecoder.GetString(1984641607) : Return ResourceDecoder.GetString(1984638797)
+			Case Else
+				Return String.Empty
+		End Select
+	End Function
+	Friend Function HasPartitionType(ByVal typeGuid As Guid) As Boolean
+		Return PartitionTypes.LookupPartitionType(typeGuid) <> String.Empty
+	End Function
+	Friend Function GetPartitionTypeOrGuid(ByVal typeGuid As Guid) As String
+		Dim sDisk As String = PartitionTypes.LookupPartitionType(typeGuid)
+		If sDisk = String.Empty Then
+			Return typeGuid.ToString().ToUpper()
+		Else
+			Return sDisk
+		End If
+	End Function
+	Friend Function ScanPartitions(ayThis As List(Of cx.DiskSection), ayOut As List(Of cx.DiskSection)) As List(Of cx.DiskSection)
+		Dim alFound As New List(Of cx.DiskSection)
+		Dim oDsk As cx.BlockInfo = cx.aia
+		Dim partInfo As New GptPartitionEntry
+		For Each oThis As cx.DiskSection In ayThis
+			Trace.Assert(oThis IsNot Nothing)
+			Dim alEPar As New List(Of LayoutParser.ItemReference)
+			' Default scale factor for LBAs, e.g. oThis.aoz = 4096 gives 8. If the eight-byte
+			' signature is found at block index 1..15, that index replaces it. A header found at 8
+			' turns StartLba 2048 into 16384.
+			Dim oeparStart As Long = oThis.aoz \ 512
+			For iEpar As Integer = 1 To 15
+				If oThis.aga(iEpar, oDsk) Then
+					If oDsk.ajy(0) = 69 AndAlso oDsk.ajy(1) = 70 AndAlso oDsk.ajy(2) = 73 AndAlso oDsk.ajy(3) = 32 AndAlso oDsk.ajy(4) = 80 AndAlso oDsk.ajy(5) = 65 AndAlso oDsk.ajy(6) = 82 AndAlso oDsk.ajy(7) = 84 Then
+						oeparStart = iEpar
+						Exit For
+					End If
+				End If
+			Next
+			' Only the first 4001 blocks and the 1000 blocks before oThis.afp are searched, 5001
+			' offsets in all.
+			Dim alOfs As New List(Of Long)(10000)
+			For iSekt As Long = 0 To 4000
+				alOfs.Add(iSekt)
+			Next
+			For iSekt As Long = oThis.afp - 1000 To oThis.afp - 1
+				alOfs.Add(iSekt)
+			Next
+			For Each iOfs As Long In alOfs
+				Dialogs.vv()
+				' On cancel, the partitions found so far are returned, without the final duplicate
+				' removal.
+				If BusyIndicator.cyi() Then Return alFound
+				If oThis.aga(iOfs, oDsk) Then
+					' Only four 128-byte entries, 512 bytes, are read from each block.
+					For iPartNa As Integer = 0 To 3
+						oDsk.ajz(iPartNa * 128, 128, partInfo)
+						If partInfo.IsRecognizedPartition() Then
+							If partInfo.IsDataPartition() Then ayOut.Add(New LayoutParser.ItemReference(partInfo.StartLba * oeparStart, partInfo.GetSectorCount() * oeparStart, oThis, String.Empty, String.Empty))
+							Dim oThat As New LayoutParser.ItemReference(partInfo.StartLba * oeparStart, partInfo.GetSectorCount() * oeparStart, oThis, partInfo.GetDisplayName(), String.Empty)
+							oThat.aor(cx.db.DataUserOrMedia)
+							alEPar.Add(oThat)
+						End If
+					Next
+				End If
+			Next
+			' The same entry can be read from more than one block, so later copies with the same
+			' aou key are dropped.
+			PartitionTypes.RemoveDuplicates(alEPar)
+			' FindGaps measures gaps between neighbours in list order, so the sort must come
+			' first.
+			alEPar.Sort()
+			For Each oEpar As LayoutParser.ItemReference In alEPar
+				alFound.Add(oEpar)
+				' End offsets are recorded once each in oThis.aof.
+				Dim oEparEndolosInside As Long = oEpar.cug + oEpar.afp
+				If Not oThis.aof.Contains(oEparEndolosInside) Then oThis.aof.Add(oEparEndolosInside)
+			Next
+			ayOut.AddRange(PartitionTypes.FindGaps(alEPar, oThis))
+		Next
+		PartitionTypes.RemoveDuplicates(alFound)
+		Return alFound
+	End Function
+	Private Sub RemoveDuplicates(alInput As List(Of LayoutParser.ItemReference))
+		Dim ayGuid As New Dialogs.ItemSet(Of String)
+		Dim iNit As Integer = 0
+		' Keeps the first item for each aou key. The index does not advance after a removal,
+		' because the next item has moved into place.
+		Do While iNit < alInput.Count
+			If ayGuid.xv(alInput(iNit).aou) Then
+				alInput.RemoveAt(iNit)
+				Continue Do
+			End If
+			ayGuid.xw(alInput(iNit).aou)
+			iNit += 1
+		Loop
+	End Sub
+	Private Sub RemoveDuplicates(alInput As List(Of cx.DiskSection))
+		Dim ayGuid As New Dialogs.ItemSet(Of String)
+		Dim iNit As Integer = 0
+		Do While iNit < alInput.Count
+			If ayGuid.xv(alInput(iNit).aou) Then
+				alInput.RemoveAt(iNit)
+				Continue Do
+			End If
+			ayGuid.xw(alInput(iNit).aou)
+			iNit += 1
+		Loop
+	End Sub
+	Private Function FindGaps(ayEpar As List(Of LayoutParser.ItemReference), oThis As cx.DiskSection) As List(Of cx.DiskSection)
+		Dim i As Int32
+		Dim ayOUt As New List(Of cx.DiskSection)
+		If ayEpar.Count = 0 Then
+			' With no partitions, the whole range 0..oThis.afp is reported as one gap.
+			ayOUt.Add(New LayoutParser.ItemReference(0, oThis.afp, oThis, String.Empty, String.Empty))
+		Else
+			For i = 0 To ayEpar.Count - 2
+				Dim lGupta = ayEpar.Item(i + 1).cug - (ayEpar.Item(i).cug + ayEpar.Item(i).afp)
+				' Gaps of 2097152 units or less are dropped. Overlapping neighbours give a
+				' negative gap and are dropped too.
+				If lGupta > 2097152 Then
+					ayOUt.Add(New LayoutParser.ItemReference(ayEpar(i).cug + ayEpar(i).afp, lGupta, oThis, String.Empty, String.Empty))
+				End If
+			Next
+			Dim oLastAtLeastItIs As LayoutParser.ItemReference = ayEpar.Item(ayEpar.Count - 1)
+			' Also report the space between the last partition's end and oThis.afp.
+			Dim lGupta2 = oThis.afp - (oLastAtLeastItIs.cug + oLastAtLeastItIs.afp)
+			If lGupta2 > 2097152 Then
+				ayOUt.Add(New LayoutParser.ItemReference(oLastAtLeastItIs.cug + oLastAtLeastItIs.afp, lGupta2, oThis, String.Empty, String.Empty))
+			End If
+		End If
+		Return ayOUt
+	End Function
+	Private Sub ScanMbrChain(ByVal oThis As cx.DiskSection, ByVal lsInLow As Long, ByVal lsABSOLUTE As Long, ByVal alSeenByAMDerivative As List(Of cx.DiskSection), ByVal alSeenByAMDerivative2 As List(Of cx.DiskSection), ByVal recurs As Int32, ByVal bBerpura As Boolean)
+		Trace.Assert(oThis IsNot Nothing, ResourceDecoder.GetString(1984638641))
+		Const MaxForCircularReference = 100
+		' The depth limit stops a chain whose links point back to an earlier record.
+		If recurs > MaxForCircularReference Then Exit Sub
+		If recurs > 0 OrElse lsInLow = 0 Then ErrorLogger.sl(String.Format(ResourceDecoder.GetString(1984638634), lsInLow, lsABSOLUTE, recurs))
+		Dialogs.vv()
+		If BusyIndicator.cyi() Then Exit Sub
+		Dim oKasIk As cx.BlockInfo = cx.aia
+		If Not oThis.aga(lsInLow, oKasIk) Then Exit Sub
+		' Byte 510 may be 85 or 222 and byte 511 may be 170, 187 or 173, in any pairing. This
+		' accepts more than IsValidBootSector does.
+		If Not oKasIk.ajy(510) = 85 AndAlso Not oKasIk.ajy(510) = 222 Then Exit Sub
+		If Not oKasIk.ajy(511) = 170 AndAlso Not oKasIk.ajy(511) = 187 AndAlso Not oKasIk.ajy(511) = 173 Then Exit Sub
+		Dim oEparEntries(3) As MbrPartitionSlot
+
+		' Every slot is validated before any is used, so one bad slot rejects the whole block and
+		' nothing from it reaches the output lists.
+		For nooMur = 0 To 3
+			With oEparEntries(nooMur)
+				Dim iSifatEpar As Byte = oKasIk.ajx(446 + (nooMur * 16))
+				.PartitionType = oKasIk.ajx(446 + (nooMur * 16) + 4)
+				' Field offsets within each 16-byte slot: status at +0, type at +4, start at +8,
+				' count at +12. Start and count are multiplied before the integer division, so
+				' with oThis.aoz = 4096 a start of 2048 becomes 2048 * 4096 \ 512 = 16384.
+				.StartSector = BitConverter.ToUInt32(oKasIk.ajx, (446 + (nooMur * 16) + 8)) * oThis.aoz \ 512
+				.SectorCount = BitConverter.ToUInt32(oKasIk.ajx, (446 + (nooMur * 16) + 12)) * oThis.aoz \ 512
+				ErrorLogger.sl(ResourceDecoder.GetString(1984638708), nooMur, .PartitionType, .StartSector, .SectorCount)
+				' An empty slot must be all zero: a zero type with any start, count or status byte
+				' rejects the block.
+				If .PartitionType = 0 Then
+					If .StartSector > 0 OrElse .SectorCount > 0 Then Exit Sub
+					If iSifatEpar <> 0 Then Exit Sub
+				' A used slot needs a start in 1..oThis.afp, at least 63 sectors, and a status
+				' byte of 0 or 128.
+				ElseIf .StartSector = 0 OrElse .StartSector > oThis.afp OrElse .SectorCount < 63 OrElse (iSifatEpar <> 0 AndAlso iSifatEpar <> 128) Then
+					Exit Sub
+				End If
+			End With
+		Next
+
+		' Reported once, at the top of a chain found away from block 0.
+		If lsInLow <> 0 AndAlso recurs = 0 Then Reporter.cqm(ResourceDecoder.GetString(1984638667), lsInLow, oThis.ajt)
+		For nooMur = 0 To 3
+			With oEparEntries(nooMur)
+				If .PartitionType = 0 Then Continue For
+				If .PartitionType = &H5 Or .PartitionType = 15 Then
+					' Types &H5 and 15 chain to another boot record. At the first level lsABSOLUTE
+					' becomes the extended partition's start and deeper levels keep it, so each
+					' link is relative to that outer start. For example, with the extended
+					' partition at 1000 and a link start of 500, the next block read is 1500.
+					ScanMbrChain(oThis, lsABSOLUTE + .StartSector, If(recurs = 0, lsABSOLUTE + .StartSector, lsABSOLUTE), alSeenByAMDerivative, alSeenByAMDerivative2, recurs + 1, bBerpura)
+					Continue For
+				End If
+				Dim sNaam As String = PartitionTypes.GetMbrTypeDescription(.PartitionType)
+				Select Case .PartitionType
+					' These types go to alSeenByAMDerivative, and their ends go to oThis.aof,
+					' whatever bBerpura is.
+					Case &H83, &H8E, &HFD
+						alSeenByAMDerivative.Add(New LayoutParser.ItemReference(lsInLow + .StartSector, .SectorCount, oThis, String.Empty, String.Empty))
+						Dim lEndonos As Int64 = lsInLow + .StartSector + .SectorCount
+						If Not CBool(oThis.aof.Contains(lEndonos)) Then oThis.aof.Add(lEndonos)
+				End Select
+
+				' When bBerpura is False, types &H42 and 253 are left out of
+				' alSeenByAMDerivative2. So are types whose description contains the keyword.
+				If Not bBerpura Then
+					Select Case .PartitionType
+						Case &H42, 253
+							Continue For
+					End Select
+
+					If sNaam.Contains(ResourceDecoder.GetString(1984652426)) Then Continue For
+				End If
+				' &HEE is the protective entry of a GPT disk and is never listed as a partition.
+				If .PartitionType = &HEE Then Continue For
+
+				' Logical entries are relative to the boot record that holds them (lsInLow), not
+				' to lsABSOLUTE.
+				Dim oThat As New LayoutParser.ItemReference(lsInLow + .StartSector, .SectorCount, oThis, sNaam, String.Empty)
+				oThat.aor(cx.db.DataStartupFirmaware)
+				alSeenByAMDerivative2.Add(oThat)
+
+				ErrorLogger.sl(String.Format(ResourceDecoder.GetString(1984638498), lsInLow, nooMur, (lsInLow + .StartSector), Dialogs.wk(.SectorCount * 512), sNaam, .StartSector))
+
+			End With
+
+		Next
+
+	End Sub
+	Friend Function GetMbrTypeDescription(ByVal typeCode As Byte) As String
+		Select Case typeCode
+			Case &H4 : Return ResourceDecoder.GetString(1984638551)
+			Case &H5 : Return ResourceDecoder.GetString(1984638529)
+			Case &H6 : Return ResourceDecoder.GetString(1984637344)
+			Case &H7 : Return ResourceDecoder.GetString(1984637332)
+			Case &HB : Return ResourceDecoder.GetString(1984637436)
+			Case &HC : Return ResourceDecoder.GetString(1984637422)
+			Case &HE : Return ResourceDecoder.GetString(1984637344)
+			Case &HF : Return ResourceDecoder.GetString(1984637410)
+			Case &H3C : Return ResourceDecoder.GetString(1984637387)
+			Case &H83 : Return ResourceDecoder.GetString(1984647219)
+			Case &H84 : Return ResourceDecoder.GetString(1984637233)
+			Case &HA5 : Return ResourceDecoder.GetString(1984637199)
+			Case &HAF : Return ResourceDecoder.GetString(1984637309)
+			Case &HA8 : Return ResourceDecoder.GetString(1984637290)
+			Case &HFD : Return ResourceDecoder.GetString(1984638437)
+			Case &H42 : Return ResourceDecoder.GetString(1984637274)
+			Case &HEE : Return ResourceDecoder.GetString(1984637106)
+			Case &HFB : Return ResourceDecoder.GetString(1984637073)
+			' Codes not listed are formatted with their numeric value.
+			Case Else : Return String.Format(ResourceDecoder.GetString(1984637059), typeCode)
+		End Select
+	End Function
+	Friend Function ScanVolumeRanges(ByVal alInput As List(Of cx.DiskSection), ByVal oParent As List(Of cx.DiskSection), ByVal bupuSembiLLii_GimanaYa_KalauBegitu__AmbiL_Semuaa As Boolean) As List(Of cx.DiskSection)
+		Dim oup As New List(Of cx.DiskSection)
+		Dim ayEparGua As New List(Of cx.DiskSection)
+		Trace.Assert(alInput IsNot Nothing, ResourceDecoder.GetString(1984637146))
+		For Each omah As cx.DiskSection In alInput
+			Dim nanem As cx.DiskSection = omah
+			ErrorLogger.sl(nanem.afq)
+			' Every block 0..8192 is tried as a boot record, 8193 calls per section. ayEparGua is
+			' cleared each time so oup gets each block's results once, while oParent accumulates
+			' across all calls.
+			For iEpar As Int64 = 0 To 8192
+				ayEparGua.Clear()
+				ScanMbrChain(nanem, iEpar, iEpar, oParent, ayEparGua, 0, bupuSembiLLii_GimanaYa_KalauBegitu__AmbiL_Semuaa)
+				oup.AddRange(ayEparGua)
+				For Each oTurun As cx.DiskSection In ayEparGua
+					Dim endolos As Int64 = CType(oTurun, LayoutParser.ItemReference).cug + CType(oTurun, LayoutParser.ItemReference).afp
+					If Not nanem.aof.Contains(endolos) Then nanem.aof.Add(endolos)
+				Next
+			Next
+		Next
+		Return oup
+	End Function
+	Friend Function ReadPartitionEntries(lalInput As List(Of cx.DiskSection)) As List(Of cx.DiskSection)
+		Dim alUO As New List(Of cx.DiskSection)
+		Dim oDsk As cx.BlockInfo = cx.aia
+		Dim p As PartitionHeader
+		For Each oBulion In lalInput
+			' Blocks 0..1000 are tried, each as two 256-byte entries at offsets 0 and 256.
+			For iBulatan As Integer = 0 To 1000
+				Dialogs.vv()
+				If BusyIndicator.cyi() Then Return alUO
+				If oBulion.aga(iBulatan, oDsk) Then
+					p = New PartitionHeader
+					For iMbulatan As Integer = 0 To 1
+						oDsk.ajz(iMbulatan * 256, Marshal.SizeOf(p), p)
+						If p.IsValid() Then
+							' An entry that reaches or passes oBulion.afp is skipped.
+							If p.GetStartOffset() + p.GetLength() >= oBulion.afp Then
+								ErrorLogger.sl(ResourceDecoder.GetString(1984637132), p.GetStartOffset(), p.GetLength(), oBulion.afp)
+								Continue For
+							End If
+							Dim oBalik As New LayoutParser.ItemReference(p.GetStartOffset(), p.GetLength(), oBulion, p.GetLabel() & ResourceDecoder.GetString(1984652899) & p.GetPartitionTypeName(), String.Empty)
+							oBalik.aor(cx.db.DataBackup)
+							alUO.Add(oBalik)
+							Dim endolos As Int64 = oBalik.cug + oBalik.afp
+							If Not oBulion.aof.Contains(endolos) Then oBulion.aof.Add(endolos)
+							ErrorLogger.sl(ResourceDecoder.GetString(1984636970))
+						End If
+					Next
+				End If
+			Next
+		Next
+		Return alUO
+	End Function
+	Friend Function IsValidBootSector(ByVal ay As cx.BlockInfo) As Boolean
+		If ay.ajy(510) = 85 AndAlso ay.ajy(511) = 170 Then Return True
+		If ay.ajy(510) = 222 AndAlso ay.ajy(511) = 173 Then Return True
+		Return False
+	End Function
+	Friend Function IsValidBootSector(ByVal by() As Byte) As Boolean
+		If by(510) = 85 AndAlso by(511) = 170 Then Return True
+		If by(510) = 222 AndAlso by(511) = 173 Then Return True
+		Return False
+	End Function
+	Friend Delegate Sub MessageCallback(ByVal sText As String, ByVal asKeyword As String)
+	Private Structure MbrPartitionSlot
+		Friend PartitionType As Byte
+		Friend StartSector As Int64
+		Friend SectorCount As Int64
+	End Structure
+	''' <summary>
+	''' The default Ansi charset keeps each ByValTStr name at 32 bytes, so later fields line up at
+	''' 48 and 80. The whole layout is 116 bytes and fits in one 256-byte half.
+	''' </summary>
+	<StructLayout(LayoutKind.Explicit, Pack:=1)>
+	Private NotInheritable Class PartitionHeader
+		<FieldOffset(0)> Private Signature As UInt32
+		<FieldOffset(4)> Private MapBlockCount As UInt32
+		<FieldOffset(8)> Private PhysicalStart As UInt32
+		<FieldOffset(12)> Private BlockCount As UInt32
+		<FieldOffset(16)>
+		<MarshalAs(UnmanagedType.ByValTStr, SizeConst:=32)> Private PartitionName As String
+		<FieldOffset(48)>
+		<MarshalAs(UnmanagedType.ByValTStr, SizeConst:=32)> Private PartitionType As String
+		<FieldOffset(80)> Private LogicalDataStart As UInt32
+		<FieldOffset(84)> Private DataCount As UInt32
+		<FieldOffset(88)> Private Status As UInt32
+		<FieldOffset(92)> Private BootStart As UInt32
+		<FieldOffset(96)> Private BootSize As UInt32
+		<FieldOffset(100)> Private BootAddress As UInt32
+		<FieldOffset(104)> Private BootAddress2 As UInt32
+		<FieldOffset(108)> Private BootEntry As UInt32
+		<FieldOffset(112)> Private BootEntry2 As UInt32
+
+		Public Sub New()
+		End Sub
+		Friend Function GetStartOffset() As Int64
+			Return Dialogs.wf(PhysicalStart)
+		End Function
+		Friend Function GetLength() As Int64
+			Return Dialogs.wf(BlockCount)
+		End Function
+		Friend Function GetPartitionTypeName() As String
+			Dim sType As String = PartitionType.Trim.ToUpper
+			If sType.Length = 0 Then Return String.Empty
+			' A matching six-character prefix is removed before the type is compared.
+			If Left(sType, 6) = ResourceDecoder.GetString(1984641250) Then sType = sType.Remove(0, 6)
+
+			Select Case sType
+				Case ResourceDecoder.GetString(1984641239), ResourceDecoder.GetString(1984641219), ResourceDecoder.GetString(1984641072), ResourceDecoder.GetString(1984641063), ResourceDecoder.GetString(1984641050)
+					Return String.Empty
+			End Select
+
+			Return sType
+		End Function
+		Friend Function IsValid() As Boolean
+			If Signature <> &H4D50 Then Return False
+			If Dialogs.wf(MapBlockCount) = 0 Then
+				ErrorLogger.sl(ResourceDecoder.GetString(1984641032))
+				Return False
+			End If
+			If Dialogs.wf(PhysicalStart) = 0 Then
+				ErrorLogger.sl(ResourceDecoder.GetString(1984641149))
+				Return False
+			End If
+			If Dialogs.wf(DataCount) > Dialogs.wf(BlockCount) Then
+				ErrorLogger.sl(ResourceDecoder.GetString(1984641137), Dialogs.wf(DataCount), Dialogs.wf(BlockCount))
+				Return False
+			End If
+			' Types in the exclusion list of GetPartitionTypeName come back empty and so make the
+			' entry invalid.
+			If GetPartitionTypeName() = String.Empty Then
+				ErrorLogger.sl(ResourceDecoder.GetString(1984641119))
+				Return False
+			End If
+			Return True
+		End Function
+		Friend Function GetLabel() As String
+			Return PartitionName.Trim
+		End Function
+	End Class
+	''' <summary>
+	''' 128 bytes in all: 56 bytes of fields plus 36 UTF-16 characters (72 bytes) of name.
+	''' </summary>
+	<StructLayout(LayoutKind.Explicit, Pack:=1, CharSet:=CharSet.Unicode)>
+	Private NotInheritable Class GptPartitionEntry
+		<FieldOffset(0), MarshalAs(UnmanagedType.ByValArray, SizeConst:=16)>
+		Private TypeGuid() As Byte
+		<FieldOffset(16), MarshalAs(UnmanagedType.ByValArray, SizeConst:=16)>
+		Private UniqueGuid() As Byte
+		<FieldOffset(32)>
+		Friend StartLba As Int64
+		<FieldOffset(40)>
+		Private EndLba As Int64
+		<FieldOffset(48)>
+		Private Attributes As Int64
+		<FieldOffset(56), MarshalAs(UnmanagedType.ByValTStr, SizeConst:=36)> Friend Name As String
+		Public Sub New()
+			TypeGuid = New Byte(15) {}
+			UniqueGuid = New Byte(15) {}
+		End Sub
+		Friend Function IsRecognizedPartition() As Boolean
+			If StartLba < 0 Then Return False
+			' EndLba is inclusive, so an entry with EndLba equal to StartLba is rejected even
+			' though it would span one sector.
+			If EndLba <= StartLba Then Return False
+			' Spans above 2199023255552 (2^41) sectors are rejected.
+			If EndLba - StartLba > 2199023255552D Then Return False
+			Dim aa As New Dialogs.ItemSet(Of String)
+			aa.xw(ResourceDecoder.GetString(1984641099))
+			aa.xw(ResourceDecoder.GetString(1984641950))
+			aa.xw(ResourceDecoder.GetString(1984642033))
+			aa.xw(ResourceDecoder.GetString(1984641988))
+			aa.xw(ResourceDecoder.GetString(1984641823))
+			aa.xw(ResourceDecoder.GetString(1984641906))
+			aa.xw(ResourceDecoder.GetString(1984641861))
+			aa.xw(ResourceDecoder.GetString(1984641688))
+			aa.xw(ResourceDecoder.GetString(1984641779))
+			aa.xw(ResourceDecoder.GetString(1984641734))
+			aa.xw(ResourceDecoder.GetString(1984641561))
+			aa.xw(ResourceDecoder.GetString(1984641644))
+			aa.xw(ResourceDecoder.GetString(1984641607))
+			aa.xw(ResourceDecoder.GetString(1984640410))
+			aa.xw(ResourceDecoder.GetString(1984640493))
+			aa.xw(ResourceDecoder.GetString(1984640448))
+			aa.xw(ResourceDecoder.GetString(1984640283))
+			aa.xw(ResourceDecoder.GetString(1984642033))
+			aa.xw(ResourceDecoder.GetString(1984640366))
+			aa.xw(ResourceDecoder.GetString(1984640321))
+			aa.xw(ResourceDecoder.GetString(1984640148))
+			' New Guid throws unless the array holds 16 bytes, and that case counts as not
+			' recognized.
+			Try : Return aa.xv(New Guid(TypeGuid).ToString.ToUpper)
+			Catch : Return False
+			End Try
+		End Function
+		Friend Function IsDataPartition() As Boolean
+			Try
+				Dim aymule As New Dialogs.ItemSet(Of String)
+				aymule.xw(ResourceDecoder.GetString(1984641950))
+				aymule.xw(ResourceDecoder.GetString(1984641988))
+				aymule.xw(ResourceDecoder.GetString(1984641688))
+				aymule.xw(ResourceDecoder.GetString(1984641779))
+				aymule.xw(ResourceDecoder.GetString(1984641644))
+				aymule.xw(ResourceDecoder.GetString(1984641607))
+				' Only types in both lists count as data partitions.
+				Return IsRecognizedPartition() AndAlso aymule.xv(New Guid(TypeGuid).ToString.ToUpper)
+			Catch : Return False
+			End Try
+		End Function
+		Friend Function GetSectorCount() As Int64
+			' Inclusive end: 2048..4095 gives 2048 sectors.
+			Return EndLba - StartLba + 1
+		End Function
+		Friend Function GetTypeGuidText() As String
+			Dim a As New Guid(TypeGuid)
+			Return PartitionTypes.LookupPartitionType(a)
+		End Function
+		Friend Function GetDisplayName() As String
+			' With no name, the type text is used, which is empty for an unknown type.
+			If Name = String.Empty Then Return GetTypeGuidText()
+			If Name = GetTypeGuidText() Then Return Name
+			Return Name & ResourceDecoder.GetString(1984652278) & GetTypeGuidText()
+		End Function
+	End Class
+End Module
