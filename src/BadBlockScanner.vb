@@ -105,6 +105,9 @@ Friend Module BadBlockScanner
     End Sub
 
     Friend Sub Start()
+        ' The scan covers the whole device.
+        _firstBlock = 0
+        _lastBlock = CType(_device, IDevice).TotalBlocks() - 1
         For i As Integer = 0 To UBound(_cells)
             _cells(i) = CellState.NotReady
         Next

@@ -5,7 +5,7 @@ Module HexStringDecoder
     ''' an odd final byte is dropped.
     ''' </summary>
     Friend Function DecodeHexString(ByVal hexText As String, ByVal swapPairs As Boolean) As String
-        ErrorLogger.sl(ResourceDecoder.GetString(1984637053), hexText, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        ErrorLogger.Log(ResourceDecoder.GetString(1984637053), hexText, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         If hexText.Length < 2 Then Return String.Empty
 
         Dim bytes(hexText.Length \ 2 - 1) As Byte

@@ -3,7 +3,7 @@
 ''' while size, offset, checksum and flags are unsigned, so only first and last can hold negative
 ''' values.
 ''' </summary>
-Friend NotInheritable Class Layout
+Friend NotInheritable Class VolumeLayout
     Private m_first As Integer
     Private m_last As Integer
     Private m_size As UInteger

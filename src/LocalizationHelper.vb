@@ -77,7 +77,7 @@ Public NotInheritable Class LocalizationHelper
                 CallByName(item, ResourceDecoder.GetString(1984637724), CallType.Let, CallByName(item, ResourceDecoder.GetString(1984637724), CallType.Get) & lines(lines.Length - 1).Trim)
             End If
         Catch ex As Exception
-            ErrorLogger.sl(ResourceDecoder.GetString(1984637793), item.ToString, ex.ToString, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            ErrorLogger.Log(ResourceDecoder.GetString(1984637793), item.ToString, ex.ToString, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         End Try
     End Sub
 
@@ -179,7 +179,7 @@ Public NotInheritable Class LocalizationHelper
                     Next
                 End If
             Catch ex As Exception
-                ErrorLogger.sl(ResourceDecoder.GetString(1984637793), child.ToString, ex.ToString, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                ErrorLogger.Log(ResourceDecoder.GetString(1984637793), child.ToString, ex.ToString, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             End Try
         Next
     End Sub

@@ -16,14 +16,14 @@ Friend NotInheritable Class MethodSnapshot
     Public Function GetFunctionPointer() As IntPtr
         Return GetMethod().MethodHandle.GetFunctionPointer()
     End Function
-    Public Overrides Function GetValue() As Object
+    Public Overrides Function GetBoxedValue() As Object
         Return GetMethod()
     End Function
     ''' <summary>
     ''' A value that is not a MethodBase throws InvalidCastException; Nothing is accepted and clears
     ''' the method.
     ''' </summary>
-    Public Overrides Sub SetValue(value As Object)
+    Public Overrides Sub SetBoxedValue(value As Object)
         SetMethod(CType(value, MethodBase))
     End Sub
 
@@ -32,11 +32,11 @@ Friend NotInheritable Class MethodSnapshot
     End Function
 
     ''' <summary>
-    ''' uf runs before the kind check, so it has already taken effect when a kind other than 0
+    ''' For_Reuse_CopyAttributesFrom runs before the kind check, so it has already taken effect when a kind other than 0
     ''' throws.
     ''' </summary>
     Public Overrides Function Assign(other As ContentBase) As ContentBase
-        uf(other.ue())
+        For_Reuse_CopyAttributesFrom(other.GetAttributes())
         Select Case other.GetKind()
             Case 0
                 SetMethod(CType(other, MethodSnapshot).GetMethod())
@@ -49,7 +49,7 @@ Friend NotInheritable Class MethodSnapshot
     Public Overrides Function Clone() As ContentBase
         Dim result As New MethodSnapshot
         result.SetMethod(m_value)
-        result.uf(ue())
+        result.For_Reuse_CopyAttributesFrom(GetAttributes())
         Return result
     End Function
 End Class

@@ -86,20 +86,20 @@ Friend Module PartitionTypes
 			' turns StartLba 2048 into 16384.
 			Dim oeparStart As Long = oThis.aoz \ 512
 			For iEpar As Integer = 1 To 15
-				If oThis.aga(iEpar, oDsk) Then
-					If oDsk.ajy(0) = 69 AndAlso oDsk.ajy(1) = 70 AndAlso oDsk.ajy(2) = 73 AndAlso oDsk.ajy(3) = 32 AndAlso oDsk.ajy(4) = 80 AndAlso oDsk.ajy(5) = 65 AndAlso oDsk.ajy(6) = 82 AndAlso oDsk.ajy(7) = 84 Then
+				If oThis.TryGetBlock(iEpar, oDsk) Then
+					If oDsk.ajx(0) = 69 AndAlso oDsk.ajx(1) = 70 AndAlso oDsk.ajx(2) = 73 AndAlso oDsk.ajx(3) = 32 AndAlso oDsk.ajx(4) = 80 AndAlso oDsk.ajx(5) = 65 AndAlso oDsk.ajx(6) = 82 AndAlso oDsk.ajx(7) = 84 Then
 						oeparStart = iEpar
 						Exit For
 					End If
 				End If
 			Next
-			' Only the first 4001 blocks and the 1000 blocks before oThis.afp are searched, 5001
+			' Only the first 4001 blocks and the 1000 blocks before oThis.Length are searched, 5001
 			' offsets in all.
 			Dim alOfs As New List(Of Long)(10000)
 			For iSekt As Long = 0 To 4000
 				alOfs.Add(iSekt)
 			Next
-			For iSekt As Long = oThis.afp - 1000 To oThis.afp - 1
+			For iSekt As Long = oThis.Length - 1000 To oThis.Length - 1
 				alOfs.Add(iSekt)
 			Next
 			For Each iOfs As Long In alOfs
@@ -107,7 +107,7 @@ Friend Module PartitionTypes
 				' On cancel, the partitions found so far are returned, without the final duplicate
 				' removal.
 				If BusyIndicator.cyi() Then Return alFound
-				If oThis.aga(iOfs, oDsk) Then
+				If oThis.TryGetBlock(iOfs, oDsk) Then
 					' Only four 128-byte entries, 512 bytes, are read from each block.
 					For iPartNa As Integer = 0 To 3
 						oDsk.ajz(iPartNa * 128, 128, partInfo)
@@ -129,7 +129,7 @@ Friend Module PartitionTypes
 			For Each oEpar As LayoutParser.ItemReference In alEPar
 				alFound.Add(oEpar)
 				' End offsets are recorded once each in oThis.aof.
-				Dim oEparEndolosInside As Long = oEpar.cug + oEpar.afp
+				Dim oEparEndolosInside As Long = oEpar.cug + oEpar.Length
 				If Not oThis.aof.Contains(oEparEndolosInside) Then oThis.aof.Add(oEparEndolosInside)
 			Next
 			ayOut.AddRange(PartitionTypes.FindGaps(alEPar, oThis))
@@ -167,22 +167,22 @@ Friend Module PartitionTypes
 		Dim i As Int32
 		Dim ayOUt As New List(Of cx.DiskSection)
 		If ayEpar.Count = 0 Then
-			' With no partitions, the whole range 0..oThis.afp is reported as one gap.
-			ayOUt.Add(New LayoutParser.ItemReference(0, oThis.afp, oThis, String.Empty, String.Empty))
+			' With no partitions, the whole range 0..oThis.Length is reported as one gap.
+			ayOUt.Add(New LayoutParser.ItemReference(0, oThis.Length, oThis, String.Empty, String.Empty))
 		Else
 			For i = 0 To ayEpar.Count - 2
-				Dim lGupta = ayEpar.Item(i + 1).cug - (ayEpar.Item(i).cug + ayEpar.Item(i).afp)
+				Dim lGupta = ayEpar.Item(i + 1).cug - (ayEpar.Item(i).cug + ayEpar.Item(i).Length)
 				' Gaps of 2097152 units or less are dropped. Overlapping neighbours give a
 				' negative gap and are dropped too.
 				If lGupta > 2097152 Then
-					ayOUt.Add(New LayoutParser.ItemReference(ayEpar(i).cug + ayEpar(i).afp, lGupta, oThis, String.Empty, String.Empty))
+					ayOUt.Add(New LayoutParser.ItemReference(ayEpar(i).cug + ayEpar(i).Length, lGupta, oThis, String.Empty, String.Empty))
 				End If
 			Next
 			Dim oLastAtLeastItIs As LayoutParser.ItemReference = ayEpar.Item(ayEpar.Count - 1)
-			' Also report the space between the last partition's end and oThis.afp.
-			Dim lGupta2 = oThis.afp - (oLastAtLeastItIs.cug + oLastAtLeastItIs.afp)
+			' Also report the space between the last partition's end and oThis.Length.
+			Dim lGupta2 = oThis.Length - (oLastAtLeastItIs.cug + oLastAtLeastItIs.Length)
 			If lGupta2 > 2097152 Then
-				ayOUt.Add(New LayoutParser.ItemReference(oLastAtLeastItIs.cug + oLastAtLeastItIs.afp, lGupta2, oThis, String.Empty, String.Empty))
+				ayOUt.Add(New LayoutParser.ItemReference(oLastAtLeastItIs.cug + oLastAtLeastItIs.Length, lGupta2, oThis, String.Empty, String.Empty))
 			End If
 		End If
 		Return ayOUt
@@ -192,15 +192,15 @@ Friend Module PartitionTypes
 		Const MaxForCircularReference = 100
 		' The depth limit stops a chain whose links point back to an earlier record.
 		If recurs > MaxForCircularReference Then Exit Sub
-		If recurs > 0 OrElse lsInLow = 0 Then ErrorLogger.sl(String.Format(ResourceDecoder.GetString(1984638634), lsInLow, lsABSOLUTE, recurs))
+		If recurs > 0 OrElse lsInLow = 0 Then ErrorLogger.Log(String.Format(ResourceDecoder.GetString(1984638634), lsInLow, lsABSOLUTE, recurs))
 		Dialogs.vv()
 		If BusyIndicator.cyi() Then Exit Sub
 		Dim oKasIk As cx.BlockInfo = cx.aia
-		If Not oThis.aga(lsInLow, oKasIk) Then Exit Sub
+		If Not oThis.TryGetBlock(lsInLow, oKasIk) Then Exit Sub
 		' Byte 510 may be 85 or 222 and byte 511 may be 170, 187 or 173, in any pairing. This
 		' accepts more than IsValidBootSector does.
-		If Not oKasIk.ajy(510) = 85 AndAlso Not oKasIk.ajy(510) = 222 Then Exit Sub
-		If Not oKasIk.ajy(511) = 170 AndAlso Not oKasIk.ajy(511) = 187 AndAlso Not oKasIk.ajy(511) = 173 Then Exit Sub
+		If Not oKasIk.ajx(510) = 85 AndAlso Not oKasIk.ajx(510) = 222 Then Exit Sub
+		If Not oKasIk.ajx(511) = 170 AndAlso Not oKasIk.ajx(511) = 187 AndAlso Not oKasIk.ajx(511) = 173 Then Exit Sub
 		Dim oEparEntries(3) As MbrPartitionSlot
 
 		' Every slot is validated before any is used, so one bad slot rejects the whole block and
@@ -214,22 +214,22 @@ Friend Module PartitionTypes
 				' with oThis.aoz = 4096 a start of 2048 becomes 2048 * 4096 \ 512 = 16384.
 				.StartSector = BitConverter.ToUInt32(oKasIk.ajx, (446 + (nooMur * 16) + 8)) * oThis.aoz \ 512
 				.SectorCount = BitConverter.ToUInt32(oKasIk.ajx, (446 + (nooMur * 16) + 12)) * oThis.aoz \ 512
-				ErrorLogger.sl(ResourceDecoder.GetString(1984638708), nooMur, .PartitionType, .StartSector, .SectorCount)
+				ErrorLogger.Log(ResourceDecoder.GetString(1984638708), nooMur, .PartitionType, .StartSector, .SectorCount)
 				' An empty slot must be all zero: a zero type with any start, count or status byte
 				' rejects the block.
 				If .PartitionType = 0 Then
 					If .StartSector > 0 OrElse .SectorCount > 0 Then Exit Sub
 					If iSifatEpar <> 0 Then Exit Sub
-				' A used slot needs a start in 1..oThis.afp, at least 63 sectors, and a status
+				' A used slot needs a start in 1..oThis.Length, at least 63 sectors, and a status
 				' byte of 0 or 128.
-				ElseIf .StartSector = 0 OrElse .StartSector > oThis.afp OrElse .SectorCount < 63 OrElse (iSifatEpar <> 0 AndAlso iSifatEpar <> 128) Then
+				ElseIf .StartSector = 0 OrElse .StartSector > oThis.Length OrElse .SectorCount < 63 OrElse (iSifatEpar <> 0 AndAlso iSifatEpar <> 128) Then
 					Exit Sub
 				End If
 			End With
 		Next
 
 		' Reported once, at the top of a chain found away from block 0.
-		If lsInLow <> 0 AndAlso recurs = 0 Then Reporter.cqm(ResourceDecoder.GetString(1984638667), lsInLow, oThis.ajt)
+		If lsInLow <> 0 AndAlso recurs = 0 Then Reporter.Report(ResourceDecoder.GetString(1984638667), lsInLow, oThis.Name)
 		For nooMur = 0 To 3
 			With oEparEntries(nooMur)
 				If .PartitionType = 0 Then Continue For
@@ -270,7 +270,7 @@ Friend Module PartitionTypes
 				oThat.aor(cx.db.DataStartupFirmaware)
 				alSeenByAMDerivative2.Add(oThat)
 
-				ErrorLogger.sl(String.Format(ResourceDecoder.GetString(1984638498), lsInLow, nooMur, (lsInLow + .StartSector), Dialogs.wk(.SectorCount * 512), sNaam, .StartSector))
+				ErrorLogger.Log(String.Format(ResourceDecoder.GetString(1984638498), lsInLow, nooMur, (lsInLow + .StartSector), Dialogs.wk(.SectorCount * 512), sNaam, .StartSector))
 
 			End With
 
@@ -307,7 +307,7 @@ Friend Module PartitionTypes
 		Trace.Assert(alInput IsNot Nothing, ResourceDecoder.GetString(1984637146))
 		For Each omah As cx.DiskSection In alInput
 			Dim nanem As cx.DiskSection = omah
-			ErrorLogger.sl(nanem.afq)
+			ErrorLogger.Log(nanem.Name)
 			' Every block 0..8192 is tried as a boot record, 8193 calls per section. ayEparGua is
 			' cleared each time so oup gets each block's results once, while oParent accumulates
 			' across all calls.
@@ -316,7 +316,7 @@ Friend Module PartitionTypes
 				ScanMbrChain(nanem, iEpar, iEpar, oParent, ayEparGua, 0, bupuSembiLLii_GimanaYa_KalauBegitu__AmbiL_Semuaa)
 				oup.AddRange(ayEparGua)
 				For Each oTurun As cx.DiskSection In ayEparGua
-					Dim endolos As Int64 = CType(oTurun, LayoutParser.ItemReference).cug + CType(oTurun, LayoutParser.ItemReference).afp
+					Dim endolos As Int64 = CType(oTurun, LayoutParser.ItemReference).cug + CType(oTurun, LayoutParser.ItemReference).Length
 					If Not nanem.aof.Contains(endolos) Then nanem.aof.Add(endolos)
 				Next
 			Next
@@ -332,22 +332,22 @@ Friend Module PartitionTypes
 			For iBulatan As Integer = 0 To 1000
 				Dialogs.vv()
 				If BusyIndicator.cyi() Then Return alUO
-				If oBulion.aga(iBulatan, oDsk) Then
+				If oBulion.TryGetBlock(iBulatan, oDsk) Then
 					p = New PartitionHeader
 					For iMbulatan As Integer = 0 To 1
 						oDsk.ajz(iMbulatan * 256, Marshal.SizeOf(p), p)
 						If p.IsValid() Then
-							' An entry that reaches or passes oBulion.afp is skipped.
-							If p.GetStartOffset() + p.GetLength() >= oBulion.afp Then
-								ErrorLogger.sl(ResourceDecoder.GetString(1984637132), p.GetStartOffset(), p.GetLength(), oBulion.afp)
+							' An entry that reaches or passes oBulion.Length is skipped.
+							If p.GetStartOffset() + p.GetLength() >= oBulion.Length Then
+								ErrorLogger.Log(ResourceDecoder.GetString(1984637132), p.GetStartOffset(), p.GetLength(), oBulion.Length)
 								Continue For
 							End If
 							Dim oBalik As New LayoutParser.ItemReference(p.GetStartOffset(), p.GetLength(), oBulion, p.GetLabel() & ResourceDecoder.GetString(1984652899) & p.GetPartitionTypeName(), String.Empty)
 							oBalik.aor(cx.db.DataBackup)
 							alUO.Add(oBalik)
-							Dim endolos As Int64 = oBalik.cug + oBalik.afp
+							Dim endolos As Int64 = oBalik.cug + oBalik.Length
 							If Not oBulion.aof.Contains(endolos) Then oBulion.aof.Add(endolos)
-							ErrorLogger.sl(ResourceDecoder.GetString(1984636970))
+							ErrorLogger.Log(ResourceDecoder.GetString(1984636970))
 						End If
 					Next
 				End If
@@ -356,8 +356,8 @@ Friend Module PartitionTypes
 		Return alUO
 	End Function
 	Friend Function IsValidBootSector(ByVal ay As cx.BlockInfo) As Boolean
-		If ay.ajy(510) = 85 AndAlso ay.ajy(511) = 170 Then Return True
-		If ay.ajy(510) = 222 AndAlso ay.ajy(511) = 173 Then Return True
+		If ay.ajx(510) = 85 AndAlso ay.ajx(511) = 170 Then Return True
+		If ay.ajx(510) = 222 AndAlso ay.ajx(511) = 173 Then Return True
 		Return False
 	End Function
 	Friend Function IsValidBootSector(ByVal by() As Byte) As Boolean
@@ -419,21 +419,21 @@ Friend Module PartitionTypes
 		Friend Function IsValid() As Boolean
 			If Signature <> &H4D50 Then Return False
 			If Dialogs.wf(MapBlockCount) = 0 Then
-				ErrorLogger.sl(ResourceDecoder.GetString(1984641032))
+				ErrorLogger.Log(ResourceDecoder.GetString(1984641032))
 				Return False
 			End If
 			If Dialogs.wf(PhysicalStart) = 0 Then
-				ErrorLogger.sl(ResourceDecoder.GetString(1984641149))
+				ErrorLogger.Log(ResourceDecoder.GetString(1984641149))
 				Return False
 			End If
 			If Dialogs.wf(DataCount) > Dialogs.wf(BlockCount) Then
-				ErrorLogger.sl(ResourceDecoder.GetString(1984641137), Dialogs.wf(DataCount), Dialogs.wf(BlockCount))
+				ErrorLogger.Log(ResourceDecoder.GetString(1984641137), Dialogs.wf(DataCount), Dialogs.wf(BlockCount))
 				Return False
 			End If
 			' Types in the exclusion list of GetPartitionTypeName come back empty and so make the
 			' entry invalid.
 			If GetPartitionTypeName() = String.Empty Then
-				ErrorLogger.sl(ResourceDecoder.GetString(1984641119))
+				ErrorLogger.Log(ResourceDecoder.GetString(1984641119))
 				Return False
 			End If
 			Return True
