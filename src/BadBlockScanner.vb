@@ -125,7 +125,7 @@ Friend Module BadBlockScanner
             Return True
         Else
             Dim state As System.Threading.ThreadState = SourceCheckThread.ThreadState
-            If state = System.Threading.ThreadState.Stopped OrElse state = System.Threading.ThreadState.Aborted Then
+            If (state And (System.Threading.ThreadState.Stopped Or System.Threading.ThreadState.Aborted)) <> 0 Then
                 Return True
             Else
                 Return False
