@@ -165,13 +165,13 @@ Public NotInheritable Class MainForm
 
 
     If Board.Image Is Nothing Then
-      Board.Image = New Bitmap(Board.Width, Board.Height, Imaging.PixelFormat.Format24bppRgb)
+      Board.Image = New Bitmap(Board.Width, Board.Height, Imaging.PixelFormat.Format32bppRgb)
     End If
     If Board.Width > 0 AndAlso _
       Board.Height > 0 AndAlso _
       ((Board.Image.Width <> Board.Width) Or _
       (Board.Image.Height <> Board.Height)) Then
-      Board.Image = New Bitmap(Board.Width, Board.Height, Imaging.PixelFormat.Format24bppRgb)
+      Board.Image = New Bitmap(Board.Width, Board.Height, Imaging.PixelFormat.Format32bppRgb)
     End If
 
   End Sub
