@@ -220,11 +220,18 @@ Friend Module cx
             End Get
         End Property
 
+        ''' <summary>
+        ''' A device whose file is missing has no blocks.
+        ''' </summary>
         Friend Overrides ReadOnly Property Length() As Long
             Get
-                Using stream As New FileStream(_path, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
-                    Return stream.Seek(0, SeekOrigin.End) \ 512
-                End Using
+                Try
+                    Using stream As New FileStream(_path, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+                        Return stream.Seek(0, SeekOrigin.End) \ 512
+                    End Using
+                Catch ex As FileNotFoundException
+                    Return 0
+                End Try
             End Get
         End Property
 

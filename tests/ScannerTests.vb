@@ -81,7 +81,9 @@ Public Class ScannerTests
     Assert.Throws(Of IOException)(Sub() File.OpenWrite(device.GetPath).Dispose())
     device.ApplyValidation(held)
     File.OpenWrite(device.GetPath).Dispose()
-    Assert.False(New cx.DeviceFile(Path.Combine(Catalog.DeviceFolder, "missing.img")).Validate(False, held))
+    Dim missing As New cx.DeviceFile(Path.Combine(Catalog.DeviceFolder, "missing.img"))
+    Assert.False(missing.Validate(False, held))
+    Assert.Equal(0L, missing.TotalBlocks)
   End Sub
 
   <Fact>
