@@ -13,6 +13,12 @@ Public Class ScannerTests
     Return BadBlockScanner._cells
   End Function
 
+  Private Shared Sub StartSlowScan()
+    BadBlockScanner._device = New FakeDevice(1000000) With {.Delay = 20}
+    BadBlockScanner._writePattern = False
+    BadBlockScanner.Start()
+  End Sub
+
   Private Shared Function CatalogDevice(blocks As Integer) As cx.DeviceFile
     Catalog.DeviceFolder = NewFolder()
     Dim data(blocks * 512 - 1) As Byte
@@ -62,10 +68,7 @@ Public Class ScannerTests
 
   <Fact>
   Public Sub StopEndsARunningScan()
-    Dim device As New FakeDevice(1000000) With {.Delay = 20}
-    BadBlockScanner._device = device
-    BadBlockScanner._writePattern = False
-    BadBlockScanner.Start()
+    StartSlowScan()
     Threading.Thread.Sleep(200)
     BadBlockScanner.Stop()
     BadBlockScanner.WaitForStop()
@@ -104,6 +107,19 @@ Public Class ScannerTests
       form.ClientSize = New Drawing.Size(900, 700)
       Assert.Equal(form.Board.Size, form.Board.Image.Size)
     End Using
+    Dialogs.mainWindow = Nothing
+  End Sub
+
+  <Fact>
+  Public Sub ClosingTheWindowMidScanStopsTheScanAndSaysSo()
+    CatalogDevice(4)
+    Using form As New MainForm
+      form.Show()
+      StartSlowScan()
+      form.AbandonButton.Enabled = True
+      Assert.Equal(1, ClosingMessages(AddressOf form.Close))
+    End Using
+    Assert.True(BadBlockScanner.IsStopped())
     Dialogs.mainWindow = Nothing
   End Sub
 End Class
