@@ -1,6 +1,4 @@
-''' <summary>
-''' A small window that tells the user that work is going on, with a Cancel button when asked for.
-''' </summary>
+' A small window that tells the user that work is going on, with Cancel when asked for.
 Friend Module BusyIndicator
   Private _window As Form
   Private _cancelled As Boolean
@@ -8,10 +6,9 @@ Friend Module BusyIndicator
   Friend Sub ShowMessage(ByVal text As String, ByVal canCancel As Boolean, ByVal topMost As Boolean, ByVal owner As Form, ByVal showInTaskbar As Boolean)
     CloseMessage()
     _cancelled = False
-    _window = New Form With {.Text = text, .FormBorderStyle = FormBorderStyle.FixedToolWindow, .ControlBox = False, .StartPosition = FormStartPosition.CenterScreen, .Size = New Size(320, 110), .TopMost = topMost, .ShowInTaskbar = showInTaskbar}
-    _window.Controls.Add(New Label With {.Text = text, .Dock = DockStyle.Fill, .TextAlign = ContentAlignment.MiddleCenter})
+    _window = New Form With {.Text = text, .ControlBox = False, .StartPosition = FormStartPosition.CenterScreen, .TopMost = topMost, .ShowInTaskbar = showInTaskbar}
     If canCancel Then
-      Dim cancelButton As New Button With {.Text = "Cancel", .Dock = DockStyle.Bottom}
+      Dim cancelButton As New Button With {.Text = "Cancel", .Dock = DockStyle.Fill}
       AddHandler cancelButton.Click, Sub() _cancelled = True
       _window.Controls.Add(cancelButton)
     End If
@@ -24,9 +21,7 @@ Friend Module BusyIndicator
     _window = Nothing
   End Sub
 
-  ''' <summary>
-  ''' True once the user has pressed Cancel.
-  ''' </summary>
+  ' True once the user has pressed Cancel.
   Friend Function cyi() As Boolean
     Return _cancelled
   End Function

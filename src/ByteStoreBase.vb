@@ -7,9 +7,7 @@ Friend Interface ByteStoreBase
 End Interface
 
 Partial Friend NotInheritable Class ByteBuffer
-  ''' <summary>
-  ''' Each byte is stored mixed with the low byte of its own index; DecodeByte undoes it.
-  ''' </summary>
+  ' Each byte is stored mixed with the low byte of its own index; DecodeByte undoes it.
   Private Shared Function EncodeByte(value As Byte, index As Integer) As Byte
     Return value Xor CByte(index And &HFF)
   End Function

@@ -1,6 +1,3 @@
-''' <summary>
-''' The content values that the Assign methods read, each with its kind number.
-''' </summary>
 Friend NotInheritable Class TextValue
   Inherits ContentBase
 

@@ -1,9 +1,7 @@
 Namespace My
   Partial Friend Class MyApplication
 
-    ''' <summary>
-    ''' The preview window shows first; MainForm's HideTimer hides it once the main window has loaded.
-    ''' </summary>
+    ' MainForm's HideTimer hides the preview window once the main window has loaded.
     Protected Overrides Sub OnCreateMainForm()
       AppHost.GetInstance.GetPreviewWindow.Show()
       Me.MainForm = New Global.MainForm
