@@ -23,6 +23,7 @@ Public Class ScannerTests
     Dim data() As Byte = Scan(disk, True)
     Assert.Equal(data.Take(16), data.Skip(1299 * 512).Take(16))
     Assert.Equal(1299L, BitConverter.ToInt64(data, 1299 * 512 + 16))
+    Assert.False(New cx.DeviceBase("missing").Validate(False, Nothing))
     Assert.True(disk.Validate(True, Nothing))
     Assert.Throws(Of IOException)(Sub() File.OpenWrite(disk.GetPath))
     Assert.True(Scan(disk, False).All(Function(b) b = 0))
