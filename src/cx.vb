@@ -30,12 +30,27 @@ Friend Module cx
 	Friend NotInheritable Class BlockInfo
 		Friend ReadOnly ajx(511) As Byte
 
-		' Copies size bytes from offset into a class with a marshalled layout.
+		' Copies size bytes from offset into a class with a marshalled layout. Ansi ByValTStr text is
+		' read one character per byte up to its first zero: Mono would read it as UTF-8 and throw on
+		' binary bytes.
 		Friend Sub ajz(ByVal offset As Integer, ByVal size As Integer, ByVal target As Object)
 			Dim buffer As IntPtr = Marshal.AllocHGlobal(size)
+			Dim texts As New Dictionary(Of Reflection.FieldInfo, String)
 			Try
 				Marshal.Copy(ajx, offset, buffer, size)
+				If target.GetType.StructLayoutAttribute.CharSet = CharSet.Ansi Then
+					For Each field As Reflection.FieldInfo In target.GetType.GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic)
+						Dim format As MarshalAsAttribute = CType(Attribute.GetCustomAttribute(field, GetType(MarshalAsAttribute)), MarshalAsAttribute)
+						If format Is Nothing OrElse format.Value <> UnmanagedType.ByValTStr Then Continue For
+						Dim start As Integer = CInt(Marshal.OffsetOf(target.GetType, field.Name))
+						texts(field) = Text.Encoding.GetEncoding(28591).GetString(ajx, offset + start, format.SizeConst).Split(ChrW(0))(0)
+						Marshal.Copy(New Byte(format.SizeConst - 1) {}, 0, buffer + start, format.SizeConst)
+					Next
+				End If
 				Marshal.PtrToStructure(buffer, target)
+				For Each entry As KeyValuePair(Of Reflection.FieldInfo, String) In texts
+					entry.Key.SetValue(target, entry.Value)
+				Next
 			Finally
 				Marshal.FreeHGlobal(buffer)
 			End Try

@@ -29,6 +29,10 @@ Public Class PartitionTests
   <Fact>
   Public Sub ApplePartitionMapEntriesAreRead()
     Dim image(2000L * 512 - 1) As Byte
+    ' Binary bytes ahead of the map, where a header's names would lie.
+    For at As Integer = 16 To 79
+      image(at) = &HFF
+    Next
     image(512) = &H50
     image(513) = &H4D
     image(519) = 2
