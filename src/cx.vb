@@ -158,6 +158,8 @@ Friend Module cx
 
 		Friend Overrides ReadOnly Property Length() As Long
 			Get
+				' While Validate holds the file, its stream answers, so a validated scan opens none of its own.
+				If _held IsNot Nothing Then Return _held.Length \ 512
 				If Not File.Exists(_path) Then Return 0
 				Using stream As New FileStream(_path, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
 					Return stream.Seek(0, SeekOrigin.End) \ 512

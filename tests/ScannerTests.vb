@@ -6,7 +6,7 @@ Public Class ScannerTests
     BadBlockScanner._writePattern = writePattern
     BadBlockScanner.Start()
     BadBlockScanner.WaitForStop()
-    Return If(TypeOf device Is FakeDevice, Nothing, File.ReadAllBytes(device.GetPath))
+    Return If(File.Exists(device.GetPath), File.ReadAllBytes(device.GetPath), Nothing)
   End Function
 
   Private Shared Function Device(blocks As Integer) As cx.DeviceBase
@@ -26,7 +26,10 @@ Public Class ScannerTests
     Assert.False(New cx.DeviceBase("missing").Validate(False, Nothing))
     Assert.True(disk.Validate(True, Nothing))
     Assert.Throws(Of IOException)(Sub() File.OpenWrite(disk.GetPath))
-    Assert.True(Scan(disk, False).All(Function(b) b = 0))
+    ' The validated scan goes through the held stream alone, even with the file moved away.
+    File.Move(disk.GetPath, disk.GetPath & ".moved")
+    Scan(disk, False)
+    Assert.True(File.ReadAllBytes(disk.GetPath & ".moved").All(Function(b) b = 0))
     Assert.DoesNotContain(CellState.NotReady, BadBlockScanner._cells)
     Assert.Equal(String.Format(Global.My.Resources.Status_Checking, 100.0, 0), BadBlockScanner._statusText)
   End Sub
