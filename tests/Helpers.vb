@@ -11,14 +11,15 @@ Friend Module Helpers
     Return path
   End Function
 
-  ' Runs the action; returns how many modal windows it opened, which a timer closes.
-  Friend Function ClosingMessages(action As Action) As Integer
+  ' Runs the action; returns how many modal windows it opened, which a timer closes with the next
+  ' of the answers, or with Cancel once they run out.
+  Friend Function ClosingMessages(action As Action, ParamArray answers() As DialogResult) As Integer
     Dim closed As Integer = 0
     Using timer As New Timer With {.Interval = 100, .Enabled = True}
       AddHandler timer.Tick,
         Sub()
           For Each window As Form In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Modal).ToList
-            window.Close()
+            window.DialogResult = If(closed < answers.Length, answers(closed), DialogResult.Cancel)
             closed += 1
           Next
         End Sub
