@@ -28,4 +28,35 @@ Public Class ContentTests
     ' The "&H" prefix is a hidden string, so the first pair fails to convert and the rest comes back.
     Assert.Equal("4243", HexStringDecoder.DecodeHexString("414243", False))
   End Sub
+
+  ' A translation table held in a dictionary.
+  Private NotInheritable Class Table
+    Inherits Resources.ResourceManager
+
+    Public Overrides Function GetString(name As String) As String
+      Dim entries As New Dictionary(Of String, String) From {{"Start", "Beginnen"}, {"stop", "Halt"}}
+      Return If(entries.ContainsKey(name), entries(name), Nothing)
+    End Function
+  End Class
+
+  <Fact>
+  Public Sub LocalizationHelperFindsTheEarliestLongestRunAndTranslatesThroughItsFallbacks()
+    Dim run As String = Nothing
+    Assert.Equal(3, LocalizationHelper.LongestCommonSubstring("abcde", "xbcdy", run))
+    Assert.Equal("bcd", run)
+    Assert.Equal(3, LocalizationHelper.LongestCommonSubstring("abxbcd", "bcd", run))
+    Assert.Equal("bcd", run)
+    Assert.Equal(2, LocalizationHelper.LongestCommonSubstring("abxcd", "abcd", run))
+    Assert.Equal("ab", run)
+    Assert.Equal(0, LocalizationHelper.LongestCommonSubstring("abc", Nothing, run))
+    Assert.Equal("", run)
+    LocalizationHelper.Translations = New Table
+    Try
+      ' The exact key, the key without the removed part, the lower-cased key, then line by line.
+      Assert.Equal({"Beginnen", "Beginnen", "Halt", "Beginnen" & "1984656773" & " x " & "1984656773" & "Halt"},
+        {"Start", "Sta1984636400rt", "STOP", "Start" & vbCr & " x " & vbCr & " stop "}.Select(AddressOf LocalizationHelper.TranslateText))
+    Finally
+      LocalizationHelper.Translations = Nothing
+    End Try
+  End Sub
 End Class
