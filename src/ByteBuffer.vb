@@ -12,7 +12,7 @@ Partial Friend NotInheritable Class ByteBuffer
         value.Clear()
     End Sub
     Public Function Clone() As ByteStoreBase Implements ByteStoreBase.Clone
-        Return New ByteBuffer
+        Return New ByteBuffer With {.value = New List(Of Byte)(value)}
     End Function
     ''' <summary>
     ''' After Dispose the list is Nothing, so any later call on this buffer throws
