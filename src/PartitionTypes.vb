@@ -337,8 +337,8 @@ Friend Module PartitionTypes
 					For iMbulatan As Integer = 0 To 1
 						oDsk.ajz(iMbulatan * 256, Marshal.SizeOf(p), p)
 						If p.IsValid() Then
-							' An entry that reaches or passes oBulion.Length is skipped.
-							If p.GetStartOffset() + p.GetLength() >= oBulion.Length Then
+							' An entry that passes oBulion.Length is skipped; one may end exactly at it.
+							If p.GetStartOffset() + p.GetLength() > oBulion.Length Then
 								ErrorLogger.Log(ResourceDecoder.GetString(1984637132), p.GetStartOffset(), p.GetLength(), oBulion.Length)
 								Continue For
 							End If
