@@ -54,7 +54,7 @@ Friend NotInheritable Class BoolValue
         ' convert.
         Me.SetFlag(Convert.ToBoolean(DirectCast(expr, NameValue).GetContent))
       Case 18
-        Me.SetFlag(Convert.ToBoolean(DirectCast(expr, ArrayRef).GetReference))
+        Me.SetFlag(DirectCast(expr, ArrayRef).GetReference IsNot Nothing)
       Case 8
         Me.SetFlag(Convert.ToBoolean(DirectCast(expr, ScaleValue).GetScale))
       Case 11
