@@ -17,7 +17,7 @@ Public Class ContentTests
     Dim text As TextValue = Value(Of TextValue)(Sub(v) v.SetText("3"))
     Assert.Equal({1S, 0S, 2S, 3S, 3S}, {truth, New ArrayRef, Value(Of DoubleValue)(Sub(v) v.SetDoubleValue(2.5)), Value(Of ByteValue)(Sub(v) v.SetByte(3)), text}.Select(Function(source) New ShortValue().Assign(source).GetBoxedValue))
     text.SetText("True")
-    Assert.Equal({True, True, False, True}, {text, Value(Of NameValue)(Sub(v) v.SetContent("True")), New ArrayRef, truth}.Select(Function(source) New BoolValue().Assign(source).GetBoxedValue))
+    Assert.Equal({True, True, False, True, True}, {text, Value(Of NameValue)(Sub(v) v.SetContent("True")), New ArrayRef, truth, Value(Of ArrayRef)(Sub(v) v.SetReference({0}))}.Select(Function(source) New BoolValue().Assign(source).GetBoxedValue))
     ' Arrays, fields, nodes and methods take only their own kinds; an ArrayValue takes an ArrayRef's array too.
     Dim numbers() As Integer = {1}
     Assert.Same(numbers, New ArrayValue().Assign(Value(Of ArrayRef)(Sub(v) v.SetReference(numbers))).GetBoxedValue)
@@ -47,6 +47,10 @@ Public Class ContentTests
     Dim value As Byte
     buffer.ReadAt(5, value)
     Assert.Equal({6, 7}, {buffer.Count, value})
+    Dim copy As ByteStoreBase = buffer.Clone
+    buffer.Clear()
+    copy.ReadAt(5, value)
+    Assert.Equal({6, 7}, {copy.Count, value})
     Assert.False(SequenceComparer.SequenceEquals({1, 2}, {1, 3}))
     Assert.Equal("title", LocalizationHelper.TranslateText("title"))
     ' The "&H" prefix is a hidden string, so the first pair fails to convert and the rest comes back.

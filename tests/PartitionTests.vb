@@ -83,7 +83,13 @@ Public Class PartitionTests
     image(527) = 100
     Text.Encoding.ASCII.GetBytes("Data").CopyTo(image, 528)
     Text.Encoding.ASCII.GetBytes("Apple_HFS").CopyTo(image, 560)
-    Dim found As cx.DiskSection = PartitionTypes.ReadPartitionEntries(Disk(image)).Single
+    ' A second entry, blocks 1900 to 1999, ends at the disk's end.
+    Array.Copy(image, 512, image, 1024, 512)
+    image(1034) = 7
+    image(1035) = &H6C
+    Dim both As List(Of cx.DiskSection) = PartitionTypes.ReadPartitionEntries(Disk(image))
+    Assert.Equal({64L, 1900L}, Starts(both))
+    Dim found As cx.DiskSection = both(0)
     Assert.Equal({64L, 100L}, {Starts({found}.ToList).Single, found.Length})
     Assert.Equal("Data" & "1984652899" & "APPLE_HFS", found.Name)
   End Sub
