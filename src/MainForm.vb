@@ -59,7 +59,8 @@ Public NotInheritable Class MainForm
     Me.PuzzleSelector.SelectedIndex = 0
 
     'autoresize
-    Dim p As Graphics = Graphics.FromImage(New Bitmap(100, 100))
+    Dim measureImage As New Bitmap(100, 100)
+    Dim p As Graphics = Graphics.FromImage(measureImage)
     Dim maxSize As Integer = 0
     For Each item As String In PuzzleSelector.Items
       ' The 10000-pixel layout width keeps long names from wrapping, so the measured width is the
@@ -68,6 +69,8 @@ Public NotInheritable Class MainForm
 
       maxSize = Math.Max(maxSize, itemWidth)
     Next
+    p.Dispose()
+    measureImage.Dispose()
     ' 50 pixels of room are added beyond the widest item text.
     Me.PuzzleSelector.Width = maxSize + 50
 
@@ -171,7 +174,9 @@ Public NotInheritable Class MainForm
       Board.Height > 0 AndAlso _
       ((Board.Image.Width <> Board.Width) Or _
       (Board.Image.Height <> Board.Height)) Then
+      Dim oldImage As Image = Board.Image
       Board.Image = New Bitmap(Board.Width, Board.Height, Imaging.PixelFormat.Format32bppRgb)
+      oldImage.Dispose()
     End If
 
   End Sub
@@ -230,6 +235,9 @@ Public NotInheritable Class MainForm
     Next
 
     g.Dispose()
+    For Each brush As System.Drawing.TextureBrush In sets
+      brush.Dispose()
+    Next
     Board.Image = bmpFrame
   End Sub
 
