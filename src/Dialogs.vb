@@ -2,7 +2,7 @@ Friend Module Dialogs
   Friend mainWindow As Form
   Friend [syncLock] As New Object
 
-  Friend Function GetTypeName(ByVal deviceType As cx.DeviceType) As String
+  Friend Function GetTypeName(ByVal deviceType As DiskModel.DeviceType) As String
     Return deviceType.ToString
   End Function
 

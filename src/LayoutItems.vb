@@ -44,7 +44,7 @@ Partial Module LayoutParser
 		Promise
 	End Enum
 
-	Friend Function ParseLayout(ByVal document As XmlDocument) As cx.DiskSection
+	Friend Function ParseLayout(ByVal document As XmlDocument) As DiskModel.DiskSection
 		Return ParseNode(document.DocumentElement)
 	End Function
 
@@ -52,29 +52,29 @@ Partial Module LayoutParser
 		Return node.OwnerDocument.DocumentElement.GetAttribute("format") = "legacy"
 	End Function
 
-	Friend Function LoadSection(ByVal fileName As String) As cx.DiskSection
+	Friend Function LoadSection(ByVal fileName As String) As DiskModel.DiskSection
 		Dim path As String = IO.Path.Combine(Catalog.DeviceFolder, fileName)
 		If Not IO.File.Exists(path) Then Return Nothing
-		Dim section As New cx.DeviceBase(path)
-		If section.Length = 0 Then Return cx.EmptySection
+		Dim section As New DiskModel.DeviceBase(path)
+		If section.Length = 0 Then Return DiskModel.EmptySection
 		Return section
 	End Function
 
 	Friend MustInherit Class ItemContainer
-		Inherits cx.DiskSection
+		Inherits DiskModel.DiskSection
 
-		Friend ReadOnly Items As New List(Of cx.DiskSection)
+		Friend ReadOnly Items As New List(Of DiskModel.DiskSection)
 
 		Friend Sub New(ByVal name As String)
 			MyBase.New(name)
 		End Sub
 
-		Friend Sub AddItem(ByVal item As cx.DiskSection)
+		Friend Sub AddItem(ByVal item As DiskModel.DiskSection)
 			Items.Add(item)
 		End Sub
 
 		Friend Sub CollectItems(ByVal list As List(Of ItemReference))
-			For Each item As cx.DiskSection In Items
+			For Each item As DiskModel.DiskSection In Items
 				If TypeOf item Is ItemReference Then list.Add(CType(item, ItemReference))
 				If TypeOf item Is ItemContainer Then CType(item, ItemContainer).CollectItems(list)
 			Next
@@ -83,16 +83,16 @@ Partial Module LayoutParser
 
 	' A range of its parent section. With no name of its own it carries its parent's.
 	Friend NotInheritable Class ItemReference
-		Inherits cx.DiskSection
+		Inherits DiskModel.DiskSection
 		Implements IComparable(Of ItemReference)
 
 		Friend ReadOnly cug As Long
 		Private ReadOnly _length As Long
-		Private ReadOnly _parent As cx.DiskSection
+		Private ReadOnly _parent As DiskModel.DiskSection
 		Friend ReadOnly Names() As String
-		Friend Role As cx.db
+		Friend Role As DiskModel.db
 
-		Friend Sub New(ByVal start As Long, ByVal length As Long, ByVal parent As cx.DiskSection, ByVal name As String, ByVal secondName As String)
+		Friend Sub New(ByVal start As Long, ByVal length As Long, ByVal parent As DiskModel.DiskSection, ByVal name As String, ByVal secondName As String)
 			MyBase.New(If(name = String.Empty, parent.Name, name))
 			cug = start
 			_length = length
@@ -100,7 +100,7 @@ Partial Module LayoutParser
 			Names = {Me.Name, secondName}
 		End Sub
 
-		Friend Sub aor(ByVal role As cx.db)
+		Friend Sub aor(ByVal role As DiskModel.db)
 			Me.Role = role
 		End Sub
 
@@ -116,7 +116,7 @@ Partial Module LayoutParser
 			End Get
 		End Property
 
-		Friend Overrides Function TryGetBlock(offset As Long, ByRef block As cx.BlockInfo, Optional force As Boolean = False) As Boolean
+		Friend Overrides Function TryGetBlock(offset As Long, ByRef block As DiskModel.BlockInfo, Optional force As Boolean = False) As Boolean
 			Return offset >= 0 AndAlso offset < _length AndAlso _parent.TryGetBlock(cug + offset, block, force)
 		End Function
 
@@ -126,7 +126,7 @@ Partial Module LayoutParser
 	End Class
 
 	Friend NotInheritable Class TextItem
-		Inherits cx.DiskSection
+		Inherits DiskModel.DiskSection
 
 		Friend Sub New(ByVal text As String)
 			MyBase.New(text)

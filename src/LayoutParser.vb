@@ -5,10 +5,10 @@ Partial Module LayoutParser
     ''' child items. It returns Nothing for tp, for unknown names, and for seq outside the legacy
     ''' format.
     ''' </summary>
-    Private Function ParseNode(ByVal node As System.Xml.XmlNode) As cx.DiskSection
+    Private Function ParseNode(ByVal node As System.Xml.XmlNode) As DiskModel.DiskSection
         Dim child As System.Xml.XmlNode
         Dim i As Integer
-        Dim result As cx.DiskSection = Nothing
+        Dim result As DiskModel.DiskSection = Nothing
         Dim s As String
 
         ErrorLogger.Log("dr")
@@ -252,7 +252,7 @@ Partial Module LayoutParser
 
                 ' The file name is passed on even when the attribute is missing, in which case it
                 ' is empty. A Nothing result is reported and aborts the parse.
-                Dim section As cx.DiskSection = LoadSection(fileName)
+                Dim section As DiskModel.DiskSection = LoadSection(fileName)
                 If section Is Nothing Then
                     Reporter.Report("12919", fileName, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                     Throw New Exception("" & fileName)
@@ -268,7 +268,7 @@ Partial Module LayoutParser
                 ' A loaded section with no blocks attribute is wrapped in a reference. Otherwise
                 ' the loaded section itself is returned, with Blocks overwritten. This includes
                 ' EmptySection.
-                If blocks = 0L AndAlso section IsNot cx.EmptySection Then
+                If blocks = 0L AndAlso section IsNot DiskModel.EmptySection Then
                     result = New ItemReference(byteSize, worldWideName, section, String.Empty, String.Empty)
                 Else
                     result = section
@@ -367,7 +367,7 @@ Partial Module LayoutParser
         If node.ChildNodes Is Nothing Then
             Return result
         Else
-            Dim item As cx.DiskSection
+            Dim item As DiskModel.DiskSection
 
             For Each child In node.ChildNodes
                 ' Plane elements are read by the reg case and tp elements are skipped. Every other

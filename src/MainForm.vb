@@ -3,7 +3,7 @@ Public NotInheritable Class MainForm
   ''' <summary>
   ''' Entry i of this list belongs to selector item i + 1, because item 0 is a placeholder.
   ''' </summary>
-  Private _games As New List(Of cx.DeviceBase)()
+  Private _games As New List(Of DiskModel.DeviceBase)()
   Private _lastCursorPosOpt As List(Of IntPtr) = Nothing
 
   Private Sub MainForm_Load(sender As Object, e As EventArgs) Handles Me.Load
@@ -24,12 +24,12 @@ Public NotInheritable Class MainForm
       LocalizationHelper.TranslateText(ResourceDecoder.GetString(1984645140))
 
     ' The list is rebuilt from scratch so that a second load cannot duplicate entries.
-    _games = New List(Of cx.DeviceBase)()
+    _games = New List(Of DiskModel.DeviceBase)()
     Dim investigatesPos As List(Of IntPtr) = Nothing
 
     'Load list
     Call Catalog.LoadEntries(False)
-    For Each entry As cx.DiskSection In Catalog.Entries
+    For Each entry As DiskModel.DiskSection In Catalog.Entries
       _games.Add(entry)
     Next
 
@@ -39,7 +39,7 @@ Public NotInheritable Class MainForm
     ' picks the wrong device.
     Me.PuzzleSelector.Items.Add(LocalizationHelper.TranslateText(ResourceDecoder.GetString(1984645236)))
 
-    For Each entry As cx.DeviceBase In _games
+    For Each entry As DiskModel.DeviceBase In _games
       Dim languageEntry As String = entry.GetDisplayName & _
         ResourceDecoder.GetString(1984645205) & _
         LocalizationHelper.TranslateText(ResourceDecoder.GetString(1984645198)) & _
@@ -120,9 +120,9 @@ Public NotInheritable Class MainForm
     For t As Integer = Asc("C") To Asc("Z")
 
       Dim str_type As String = Chr(t)
-      Dim ct As cx.DataFile
+      Dim ct As DiskModel.DataFile
       Try
-        ct = New cx.DataFile(str_type)
+        ct = New DiskModel.DataFile(str_type)
 
         Using ct
 

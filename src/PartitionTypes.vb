@@ -74,11 +74,11 @@ Friend Module PartitionTypes
 			Return sDisk
 		End If
 	End Function
-	Friend Function ScanPartitions(ayThis As List(Of cx.DiskSection), ayOut As List(Of cx.DiskSection)) As List(Of cx.DiskSection)
-		Dim alFound As New List(Of cx.DiskSection)
-		Dim oDsk As cx.BlockInfo = cx.aia
+	Friend Function ScanPartitions(ayThis As List(Of DiskModel.DiskSection), ayOut As List(Of DiskModel.DiskSection)) As List(Of DiskModel.DiskSection)
+		Dim alFound As New List(Of DiskModel.DiskSection)
+		Dim oDsk As DiskModel.BlockInfo = DiskModel.aia
 		Dim partInfo As New GptPartitionEntry
-		For Each oThis As cx.DiskSection In ayThis
+		For Each oThis As DiskModel.DiskSection In ayThis
 			Trace.Assert(oThis IsNot Nothing)
 			Dim alEPar As New List(Of LayoutParser.ItemReference)
 			' Default scale factor for LBAs, e.g. oThis.aoz = 4096 gives 8. If the eight-byte
@@ -114,7 +114,7 @@ Friend Module PartitionTypes
 						If partInfo.IsRecognizedPartition() Then
 							If partInfo.IsDataPartition() Then ayOut.Add(New LayoutParser.ItemReference(partInfo.StartLba * oeparStart, partInfo.GetSectorCount() * oeparStart, oThis, String.Empty, String.Empty))
 							Dim oThat As New LayoutParser.ItemReference(partInfo.StartLba * oeparStart, partInfo.GetSectorCount() * oeparStart, oThis, partInfo.GetDisplayName(), String.Empty)
-							oThat.aor(cx.db.DataUserOrMedia)
+							oThat.aor(DiskModel.db.DataUserOrMedia)
 							alEPar.Add(oThat)
 						End If
 					Next
@@ -151,7 +151,7 @@ Friend Module PartitionTypes
 			iNit += 1
 		Loop
 	End Sub
-	Private Sub RemoveDuplicates(alInput As List(Of cx.DiskSection))
+	Private Sub RemoveDuplicates(alInput As List(Of DiskModel.DiskSection))
 		Dim ayGuid As New Dialogs.ItemSet(Of String)
 		Dim iNit As Integer = 0
 		Do While iNit < alInput.Count
@@ -163,9 +163,9 @@ Friend Module PartitionTypes
 			iNit += 1
 		Loop
 	End Sub
-	Private Function FindGaps(ayEpar As List(Of LayoutParser.ItemReference), oThis As cx.DiskSection) As List(Of cx.DiskSection)
+	Private Function FindGaps(ayEpar As List(Of LayoutParser.ItemReference), oThis As DiskModel.DiskSection) As List(Of DiskModel.DiskSection)
 		Dim i As Int32
-		Dim ayOUt As New List(Of cx.DiskSection)
+		Dim ayOUt As New List(Of DiskModel.DiskSection)
 		If ayEpar.Count = 0 Then
 			' With no partitions, the whole range 0..oThis.Length is reported as one gap.
 			ayOUt.Add(New LayoutParser.ItemReference(0, oThis.Length, oThis, String.Empty, String.Empty))
@@ -187,7 +187,7 @@ Friend Module PartitionTypes
 		End If
 		Return ayOUt
 	End Function
-	Private Sub ScanMbrChain(ByVal oThis As cx.DiskSection, ByVal lsInLow As Long, ByVal lsABSOLUTE As Long, ByVal alSeenByAMDerivative As List(Of cx.DiskSection), ByVal alSeenByAMDerivative2 As List(Of cx.DiskSection), ByVal recurs As Int32, ByVal bBerpura As Boolean)
+	Private Sub ScanMbrChain(ByVal oThis As DiskModel.DiskSection, ByVal lsInLow As Long, ByVal lsABSOLUTE As Long, ByVal alSeenByAMDerivative As List(Of DiskModel.DiskSection), ByVal alSeenByAMDerivative2 As List(Of DiskModel.DiskSection), ByVal recurs As Int32, ByVal bBerpura As Boolean)
 		Trace.Assert(oThis IsNot Nothing, ResourceDecoder.GetString(1984638641))
 		Const MaxForCircularReference = 100
 		' The depth limit stops a chain whose links point back to an earlier record.
@@ -195,7 +195,7 @@ Friend Module PartitionTypes
 		If recurs > 0 OrElse lsInLow = 0 Then ErrorLogger.Log(String.Format(ResourceDecoder.GetString(1984638634), lsInLow, lsABSOLUTE, recurs))
 		Dialogs.vv()
 		If BusyIndicator.cyi() Then Exit Sub
-		Dim oKasIk As cx.BlockInfo = cx.aia
+		Dim oKasIk As DiskModel.BlockInfo = DiskModel.aia
 		If Not oThis.TryGetBlock(lsInLow, oKasIk) Then Exit Sub
 		' Byte 510 may be 85 or 222 and byte 511 may be 170, 187 or 173, in any pairing. This
 		' accepts more than IsValidBootSector does.
@@ -267,7 +267,7 @@ Friend Module PartitionTypes
 				' Logical entries are relative to the boot record that holds them (lsInLow), not
 				' to lsABSOLUTE.
 				Dim oThat As New LayoutParser.ItemReference(lsInLow + .StartSector, .SectorCount, oThis, sNaam, String.Empty)
-				oThat.aor(cx.db.DataStartupFirmaware)
+				oThat.aor(DiskModel.db.DataStartupFirmaware)
 				alSeenByAMDerivative2.Add(oThat)
 
 				ErrorLogger.Log(String.Format(ResourceDecoder.GetString(1984638498), lsInLow, nooMur, (lsInLow + .StartSector), Dialogs.wk(.SectorCount * 512), sNaam, .StartSector))
@@ -301,12 +301,12 @@ Friend Module PartitionTypes
 			Case Else : Return String.Format(ResourceDecoder.GetString(1984637059), typeCode)
 		End Select
 	End Function
-	Friend Function ScanVolumeRanges(ByVal alInput As List(Of cx.DiskSection), ByVal oParent As List(Of cx.DiskSection), ByVal bupuSembiLLii_GimanaYa_KalauBegitu__AmbiL_Semuaa As Boolean) As List(Of cx.DiskSection)
-		Dim oup As New List(Of cx.DiskSection)
-		Dim ayEparGua As New List(Of cx.DiskSection)
+	Friend Function ScanVolumeRanges(ByVal alInput As List(Of DiskModel.DiskSection), ByVal oParent As List(Of DiskModel.DiskSection), ByVal bupuSembiLLii_GimanaYa_KalauBegitu__AmbiL_Semuaa As Boolean) As List(Of DiskModel.DiskSection)
+		Dim oup As New List(Of DiskModel.DiskSection)
+		Dim ayEparGua As New List(Of DiskModel.DiskSection)
 		Trace.Assert(alInput IsNot Nothing, ResourceDecoder.GetString(1984637146))
-		For Each omah As cx.DiskSection In alInput
-			Dim nanem As cx.DiskSection = omah
+		For Each omah As DiskModel.DiskSection In alInput
+			Dim nanem As DiskModel.DiskSection = omah
 			ErrorLogger.Log(nanem.Name)
 			' Every block 0..8192 is tried as a boot record, 8193 calls per section. ayEparGua is
 			' cleared each time so oup gets each block's results once, while oParent accumulates
@@ -315,7 +315,7 @@ Friend Module PartitionTypes
 				ayEparGua.Clear()
 				ScanMbrChain(nanem, iEpar, iEpar, oParent, ayEparGua, 0, bupuSembiLLii_GimanaYa_KalauBegitu__AmbiL_Semuaa)
 				oup.AddRange(ayEparGua)
-				For Each oTurun As cx.DiskSection In ayEparGua
+				For Each oTurun As DiskModel.DiskSection In ayEparGua
 					Dim endolos As Int64 = CType(oTurun, LayoutParser.ItemReference).cug + CType(oTurun, LayoutParser.ItemReference).Length
 					If Not nanem.aof.Contains(endolos) Then nanem.aof.Add(endolos)
 				Next
@@ -323,9 +323,9 @@ Friend Module PartitionTypes
 		Next
 		Return oup
 	End Function
-	Friend Function ReadPartitionEntries(lalInput As List(Of cx.DiskSection)) As List(Of cx.DiskSection)
-		Dim alUO As New List(Of cx.DiskSection)
-		Dim oDsk As cx.BlockInfo = cx.aia
+	Friend Function ReadPartitionEntries(lalInput As List(Of DiskModel.DiskSection)) As List(Of DiskModel.DiskSection)
+		Dim alUO As New List(Of DiskModel.DiskSection)
+		Dim oDsk As DiskModel.BlockInfo = DiskModel.aia
 		Dim p As PartitionHeader
 		For Each oBulion In lalInput
 			' Blocks 0..1000 are tried, each as two 256-byte entries at offsets 0 and 256.
@@ -343,7 +343,7 @@ Friend Module PartitionTypes
 								Continue For
 							End If
 							Dim oBalik As New LayoutParser.ItemReference(p.GetStartOffset(), p.GetLength(), oBulion, p.GetLabel() & ResourceDecoder.GetString(1984652899) & p.GetPartitionTypeName(), String.Empty)
-							oBalik.aor(cx.db.DataBackup)
+							oBalik.aor(DiskModel.db.DataBackup)
 							alUO.Add(oBalik)
 							Dim endolos As Int64 = oBalik.cug + oBalik.Length
 							If Not oBulion.aof.Contains(endolos) Then oBulion.aof.Add(endolos)
@@ -355,7 +355,7 @@ Friend Module PartitionTypes
 		Next
 		Return alUO
 	End Function
-	Friend Function IsValidBootSector(ByVal ay As cx.BlockInfo) As Boolean
+	Friend Function IsValidBootSector(ByVal ay As DiskModel.BlockInfo) As Boolean
 		If ay.ajx(510) = 85 AndAlso ay.ajx(511) = 170 Then Return True
 		If ay.ajx(510) = 222 AndAlso ay.ajx(511) = 173 Then Return True
 		Return False

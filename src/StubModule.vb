@@ -1,4 +1,4 @@
-Imports cx
+Imports DiskModel
 
 ''' <summary>
 ''' Module-level state is shared by every caller; the three flags start as False and both lists are

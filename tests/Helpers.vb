@@ -30,8 +30,8 @@ Friend Module Helpers
 
   ' A device of a million blocks whose writes take Delay ms and fail on block Bad.
   Friend NotInheritable Class FakeDevice
-    Inherits cx.DeviceBase
-    Implements cx.IDevice
+    Inherits DiskModel.DeviceBase
+    Implements DiskModel.IDevice
 
     Friend Bad As Long = -1
     Friend Delay As Integer
@@ -40,11 +40,11 @@ Friend Module Helpers
       MyBase.New("fake")
     End Sub
 
-    Private Function Size() As Long Implements cx.IDevice.TotalBlocks
+    Private Function Size() As Long Implements DiskModel.IDevice.TotalBlocks
       Return 1000000
     End Function
 
-    Private Function Write(firstBlock As Long, data As Byte()) As String Implements cx.IDevice.WriteBlocks
+    Private Function Write(firstBlock As Long, data As Byte()) As String Implements DiskModel.IDevice.WriteBlocks
       Threading.Thread.Sleep(Delay)
       Return If(Bad >= firstBlock AndAlso Bad < firstBlock + data.Length \ 512, "bad", String.Empty)
     End Function

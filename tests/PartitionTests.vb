@@ -1,9 +1,9 @@
 Public Class PartitionTests
-  Private Shared Function Disk(image() As Byte) As List(Of cx.DiskSection)
-    Return New List(Of cx.DiskSection) From {New cx.DeviceBase(NewFile("disk.img", image))}
+  Private Shared Function Disk(image() As Byte) As List(Of DiskModel.DiskSection)
+    Return New List(Of DiskModel.DiskSection) From {New DiskModel.DeviceBase(NewFile("disk.img", image))}
   End Function
 
-  Private Shared Function Starts(sections As List(Of cx.DiskSection)) As IEnumerable(Of Long)
+  Private Shared Function Starts(sections As List(Of DiskModel.DiskSection)) As IEnumerable(Of Long)
     Return sections.Select(Function(section) CType(section, LayoutParser.ItemReference).cug)
   End Function
 
@@ -25,8 +25,8 @@ Public Class PartitionTests
   Public Sub MbrScanFollowsTheExtendedChain()
     ' Boot records at blocks 0 and 8192, each with a partition and the first with a link.
     Dim data() As Byte = Image(9000, {0, 0, &H83, 2048, 4096}, {0, 1, 5, 8192, 800}, {8192, 0, 7, 63, 100})
-    Dim primary As New List(Of cx.DiskSection)
-    Dim found As List(Of cx.DiskSection) = Nothing
+    Dim primary As New List(Of DiskModel.DiskSection)
+    Dim found As List(Of DiskModel.DiskSection) = Nothing
     ' The chain found away from block 0 is reported.
     Assert.Equal(1, ClosingMessages(Sub() found = PartitionTypes.ScanVolumeRanges(Disk(data), primary, False)))
     Assert.Equal({2048L, 8255L, 8255L}, Starts(found))
@@ -48,14 +48,14 @@ Public Class PartitionTests
     data(300 * 512 + 510) = &HDE
     data(300 * 512 + 511) = &HBB
     data(1000 * 512 + 511) = &HAB
-    Dim found As List(Of cx.DiskSection) = Nothing
-    Assert.Equal(6, ClosingMessages(Sub() found = PartitionTypes.ScanVolumeRanges(Disk(data), New List(Of cx.DiskSection), False)))
+    Dim found As List(Of DiskModel.DiskSection) = Nothing
+    Assert.Equal(6, ClosingMessages(Sub() found = PartitionTypes.ScanVolumeRanges(Disk(data), New List(Of DiskModel.DiskSection), False)))
     Assert.Equal({110L, 210L, 310L}, Starts(found))
   End Sub
 
   <Fact>
   Public Sub DuplicatesGoByKeyAndOnlyGapsOver2097152Count()
-    Dim disk As New LayoutParser.ItemReference(0, 10000000, cx.EmptySection, "disk", String.Empty)
+    Dim disk As New LayoutParser.ItemReference(0, 10000000, DiskModel.EmptySection, "disk", String.Empty)
     Dim first As New LayoutParser.ItemReference(0, 1000, disk, "a", String.Empty)
     Dim near As New LayoutParser.ItemReference(1000 + 2097152, 10, disk, "b", String.Empty)
     Dim far As New LayoutParser.ItemReference(2098162 + 2097153, 10, disk, "c", String.Empty)
@@ -64,7 +64,7 @@ Public Class PartitionTests
     Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static
     GetType(PartitionTypes).GetMethod("RemoveDuplicates", flags, Nothing, {references.GetType}, Nothing).Invoke(Nothing, {references})
     Assert.Equal({first, near, far, overlapping}, references)
-    Dim gaps = CType(GetType(PartitionTypes).GetMethod("FindGaps", flags).Invoke(Nothing, {references, disk}), List(Of cx.DiskSection))
+    Dim gaps = CType(GetType(PartitionTypes).GetMethod("FindGaps", flags).Invoke(Nothing, {references, disk}), List(Of DiskModel.DiskSection))
     Assert.Equal({2098162L, 4195330L}, Starts(gaps))
     Assert.Equal({2097153L, 5804670L}, gaps.Select(Function(gap) gap.Length))
   End Sub
@@ -87,9 +87,9 @@ Public Class PartitionTests
     Array.Copy(image, 512, image, 1024, 512)
     image(1034) = 7
     image(1035) = &H6C
-    Dim both As List(Of cx.DiskSection) = PartitionTypes.ReadPartitionEntries(Disk(image))
+    Dim both As List(Of DiskModel.DiskSection) = PartitionTypes.ReadPartitionEntries(Disk(image))
     Assert.Equal({64L, 1900L}, Starts(both))
-    Dim found As cx.DiskSection = both(0)
+    Dim found As DiskModel.DiskSection = both(0)
     Assert.Equal({64L, 100L}, {Starts({found}.ToList).Single, found.Length})
     Assert.Equal("Data" & "1984652899" & "APPLE_HFS", found.Name)
   End Sub
@@ -98,7 +98,7 @@ Public Class PartitionTests
   Public Sub GptScanReportsTheUnrecognisedDeviceAsOneGap()
     Dim image(200L * 512 - 1) As Byte
     Text.Encoding.ASCII.GetBytes("EFI PART").CopyTo(image, 512)
-    Dim gaps As New List(Of cx.DiskSection)
+    Dim gaps As New List(Of DiskModel.DiskSection)
     Assert.Empty(PartitionTypes.ScanPartitions(Disk(image), gaps))
     Assert.Equal(200L, gaps.Single.Length)
   End Sub

@@ -2,7 +2,7 @@ Imports System.Windows.Forms
 Imports CellState = BadBlockScanner.CellState
 
 Public Class ScannerTests
-  Private Shared Function Scan(device As cx.DeviceBase, writePattern As Boolean) As Byte()
+  Private Shared Function Scan(device As DiskModel.DeviceBase, writePattern As Boolean) As Byte()
     BadBlockScanner._device = device
     BadBlockScanner._writePattern = writePattern
     BadBlockScanner.Start()
@@ -10,7 +10,7 @@ Public Class ScannerTests
     Return If(File.Exists(device.GetPath), File.ReadAllBytes(device.GetPath), Nothing)
   End Function
 
-  Private Shared Function Device(blocks As Integer) As cx.DeviceBase
+  Private Shared Function Device(blocks As Integer) As DiskModel.DeviceBase
     Dim data(blocks * 512 - 1) As Byte
     Call New Random(1).NextBytes(data)
     Catalog.DeviceFolder = IO.Path.GetDirectoryName(NewFile("disk.img", data))
@@ -20,11 +20,11 @@ Public Class ScannerTests
 
   <Fact>
   Public Sub ScanZeroesEveryBlockOfTheValidatedDeviceOrWritesThePattern()
-    Dim disk As cx.DeviceBase = Device(1300)
+    Dim disk As DiskModel.DeviceBase = Device(1300)
     Dim data() As Byte = Scan(disk, True)
     Assert.Equal(data.Take(16), data.Skip(1299 * 512).Take(16))
     Assert.Equal(1299L, BitConverter.ToInt64(data, 1299 * 512 + 16))
-    Assert.False(New cx.DeviceBase("missing").Validate(False, Nothing))
+    Assert.False(New DiskModel.DeviceBase("missing").Validate(False, Nothing))
     Assert.True(disk.Validate(True, Nothing))
     Assert.Throws(Of IOException)(Sub() File.OpenWrite(disk.GetPath))
     ' The validated scan goes through the held stream alone, even with the file moved away.
@@ -48,8 +48,8 @@ Public Class ScannerTests
 
   <Fact>
   Public Sub StartShowsTheDeviceAndItsLayoutsAndOkScansIt()
-    Dim disk As cx.DeviceBase = Device(4)
-    cx.LayoutFolder = Path.GetDirectoryName(NewFile("C.xml", Text.Encoding.UTF8.GetBytes("<bx cg='1' name='Set' type='DiskImage'><serve/><serve/><serve/><wire filename='disk.img'/></bx>")))
+    Dim disk As DiskModel.DeviceBase = Device(4)
+    DiskModel.LayoutFolder = Path.GetDirectoryName(NewFile("C.xml", Text.Encoding.UTF8.GetBytes("<bx cg='1' name='Set' type='DiskImage'><serve/><serve/><serve/><wire filename='disk.img'/></bx>")))
     Dim dialog As ListDialog = AppHost.GetInstance.GetListDialog
     Using form As New MainForm
       form.Show()
@@ -81,7 +81,7 @@ Public Class ScannerTests
 
   <Fact>
   Public Sub MainWindowListsTheDevicesShowsHelpRedrawsOnResizeAndClosingItStopsTheScan()
-    Dim disk As cx.DeviceBase = Device(4)
+    Dim disk As DiskModel.DeviceBase = Device(4)
     Using form As New MainForm
       form.Show()
       Assert.Equal({"1984645236", "disk.img" & "1984645205" & "1984645198" & "1984645187" & disk.GetPath}, form.PuzzleSelector.Items.Cast(Of String))

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Runtime.InteropServices
 
-Friend Module cx
+Friend Module DiskModel
 
 	Friend Enum db
 		DataUserOrMedia
