@@ -3,7 +3,7 @@ Imports System.Runtime.InteropServices
 
 Friend Module DiskModel
 
-	Friend Enum db
+	Friend Enum SectionRole
 		DataUserOrMedia
 		DataStartupFirmaware
 		DataBackup
@@ -18,7 +18,7 @@ Friend Module DiskModel
 
 	Friend ReadOnly EmptySection As New DiskSection
 
-	Friend Function aia() As BlockInfo
+	Friend Function NewBlock() As BlockInfo
 		Return New BlockInfo
 	End Function
 
@@ -28,22 +28,22 @@ Friend Module DiskModel
 	End Interface
 
 	Friend NotInheritable Class BlockInfo
-		Friend ReadOnly ajx(511) As Byte
+		Friend ReadOnly Bytes(511) As Byte
 
 		' Copies size bytes from offset into a class with a marshalled layout. Ansi ByValTStr text is
 		' read one character per byte up to its first zero: Mono would read it as UTF-8 and throw on
 		' binary bytes.
-		Friend Sub ajz(ByVal offset As Integer, ByVal size As Integer, ByVal target As Object)
+		Friend Sub ReadStructure(ByVal offset As Integer, ByVal size As Integer, ByVal target As Object)
 			Dim buffer As IntPtr = Marshal.AllocHGlobal(size)
 			Dim texts As New Dictionary(Of Reflection.FieldInfo, String)
 			Try
-				Marshal.Copy(ajx, offset, buffer, size)
+				Marshal.Copy(Bytes, offset, buffer, size)
 				If target.GetType.StructLayoutAttribute.CharSet = CharSet.Ansi Then
 					For Each field As Reflection.FieldInfo In target.GetType.GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic)
 						Dim format As MarshalAsAttribute = CType(Attribute.GetCustomAttribute(field, GetType(MarshalAsAttribute)), MarshalAsAttribute)
 						If format Is Nothing OrElse format.Value <> UnmanagedType.ByValTStr Then Continue For
 						Dim start As Integer = CInt(Marshal.OffsetOf(target.GetType, field.Name))
-						texts(field) = Text.Encoding.GetEncoding(28591).GetString(ajx, offset + start, format.SizeConst).Split(ChrW(0))(0)
+						texts(field) = Text.Encoding.GetEncoding(28591).GetString(Bytes, offset + start, format.SizeConst).Split(ChrW(0))(0)
 						Marshal.Copy(New Byte(format.SizeConst - 1) {}, 0, buffer + start, format.SizeConst)
 					Next
 				End If
@@ -62,9 +62,9 @@ Friend Module DiskModel
 		Private ReadOnly _name As String
 		Friend Blocks As Long
 		' Bytes per sector.
-		Friend aoz As Integer = 512
+		Friend BytesPerSector As Integer = 512
 		' End offsets of the partitions found in this section, each once.
-		Friend ReadOnly aof As New List(Of Long)
+		Friend ReadOnly PartitionEnds As New List(Of Long)
 
 		Friend Sub New(Optional ByVal name As String = "")
 			_name = name
@@ -81,7 +81,7 @@ Friend Module DiskModel
 		End Property
 
 		' The key that tells two sections apart.
-		Friend Overridable ReadOnly Property aou() As String
+		Friend Overridable ReadOnly Property Key() As String
 			Get
 				Return Name
 			End Get
@@ -175,7 +175,7 @@ Friend Module DiskModel
 			If offset < 0 Then Return False
 			Using stream As New FileStream(_path, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
 				stream.Position = offset * 512
-				Return stream.Read(block.ajx, 0, 512) = 512
+				Return stream.Read(block.Bytes, 0, 512) = 512
 			End Using
 		End Function
 

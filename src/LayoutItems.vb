@@ -86,21 +86,21 @@ Partial Module LayoutParser
 		Inherits DiskModel.DiskSection
 		Implements IComparable(Of ItemReference)
 
-		Friend ReadOnly cug As Long
+		Friend ReadOnly Start As Long
 		Private ReadOnly _length As Long
 		Private ReadOnly _parent As DiskModel.DiskSection
 		Friend ReadOnly Names() As String
-		Friend Role As DiskModel.db
+		Friend Role As DiskModel.SectionRole
 
 		Friend Sub New(ByVal start As Long, ByVal length As Long, ByVal parent As DiskModel.DiskSection, ByVal name As String, ByVal secondName As String)
 			MyBase.New(If(name = String.Empty, parent.Name, name))
-			cug = start
+			Me.Start = start
 			_length = length
 			_parent = parent
 			Names = {Me.Name, secondName}
 		End Sub
 
-		Friend Sub aor(ByVal role As DiskModel.db)
+		Friend Sub SetRole(ByVal role As DiskModel.SectionRole)
 			Me.Role = role
 		End Sub
 
@@ -110,18 +110,18 @@ Partial Module LayoutParser
 			End Get
 		End Property
 
-		Friend Overrides ReadOnly Property aou() As String
+		Friend Overrides ReadOnly Property Key() As String
 			Get
-				Return _parent.aou & ":" & cug & ":" & _length
+				Return _parent.Key & ":" & Start & ":" & _length
 			End Get
 		End Property
 
 		Friend Overrides Function TryGetBlock(offset As Long, ByRef block As DiskModel.BlockInfo, Optional force As Boolean = False) As Boolean
-			Return offset >= 0 AndAlso offset < _length AndAlso _parent.TryGetBlock(cug + offset, block, force)
+			Return offset >= 0 AndAlso offset < _length AndAlso _parent.TryGetBlock(Start + offset, block, force)
 		End Function
 
 		Friend Function CompareTo(ByVal other As ItemReference) As Integer Implements IComparable(Of ItemReference).CompareTo
-			Return cug.CompareTo(other.cug)
+			Return Start.CompareTo(other.Start)
 		End Function
 	End Class
 

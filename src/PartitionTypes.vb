@@ -76,18 +76,18 @@ Friend Module PartitionTypes
 	End Function
 	Friend Function ScanPartitions(ayThis As List(Of DiskModel.DiskSection), ayOut As List(Of DiskModel.DiskSection)) As List(Of DiskModel.DiskSection)
 		Dim alFound As New List(Of DiskModel.DiskSection)
-		Dim oDsk As DiskModel.BlockInfo = DiskModel.aia
+		Dim oDsk As DiskModel.BlockInfo = DiskModel.NewBlock
 		Dim partInfo As New GptPartitionEntry
 		For Each oThis As DiskModel.DiskSection In ayThis
 			Trace.Assert(oThis IsNot Nothing)
 			Dim alEPar As New List(Of LayoutParser.ItemReference)
-			' Default scale factor for LBAs, e.g. oThis.aoz = 4096 gives 8. If the eight-byte
+			' Default scale factor for LBAs, e.g. oThis.BytesPerSector = 4096 gives 8. If the eight-byte
 			' signature is found at block index 1..15, that index replaces it. A header found at 8
 			' turns StartLba 2048 into 16384.
-			Dim oeparStart As Long = oThis.aoz \ 512
+			Dim oeparStart As Long = oThis.BytesPerSector \ 512
 			For iEpar As Integer = 1 To 15
 				If oThis.TryGetBlock(iEpar, oDsk) Then
-					If oDsk.ajx(0) = 69 AndAlso oDsk.ajx(1) = 70 AndAlso oDsk.ajx(2) = 73 AndAlso oDsk.ajx(3) = 32 AndAlso oDsk.ajx(4) = 80 AndAlso oDsk.ajx(5) = 65 AndAlso oDsk.ajx(6) = 82 AndAlso oDsk.ajx(7) = 84 Then
+					If oDsk.Bytes(0) = 69 AndAlso oDsk.Bytes(1) = 70 AndAlso oDsk.Bytes(2) = 73 AndAlso oDsk.Bytes(3) = 32 AndAlso oDsk.Bytes(4) = 80 AndAlso oDsk.Bytes(5) = 65 AndAlso oDsk.Bytes(6) = 82 AndAlso oDsk.Bytes(7) = 84 Then
 						oeparStart = iEpar
 						Exit For
 					End If
@@ -110,27 +110,27 @@ Friend Module PartitionTypes
 				If oThis.TryGetBlock(iOfs, oDsk) Then
 					' Only four 128-byte entries, 512 bytes, are read from each block.
 					For iPartNa As Integer = 0 To 3
-						oDsk.ajz(iPartNa * 128, 128, partInfo)
+						oDsk.ReadStructure(iPartNa * 128, 128, partInfo)
 						If partInfo.IsRecognizedPartition() Then
 							If partInfo.IsDataPartition() Then ayOut.Add(New LayoutParser.ItemReference(partInfo.StartLba * oeparStart, partInfo.GetSectorCount() * oeparStart, oThis, String.Empty, String.Empty))
 							Dim oThat As New LayoutParser.ItemReference(partInfo.StartLba * oeparStart, partInfo.GetSectorCount() * oeparStart, oThis, partInfo.GetDisplayName(), String.Empty)
-							oThat.aor(DiskModel.db.DataUserOrMedia)
+							oThat.SetRole(DiskModel.SectionRole.DataUserOrMedia)
 							alEPar.Add(oThat)
 						End If
 					Next
 				End If
 			Next
 			' The same entry can be read from more than one block, so later copies with the same
-			' aou key are dropped.
+			' Key are dropped.
 			PartitionTypes.RemoveDuplicates(alEPar)
 			' FindGaps measures gaps between neighbours in list order, so the sort must come
 			' first.
 			alEPar.Sort()
 			For Each oEpar As LayoutParser.ItemReference In alEPar
 				alFound.Add(oEpar)
-				' End offsets are recorded once each in oThis.aof.
-				Dim oEparEndolosInside As Long = oEpar.cug + oEpar.Length
-				If Not oThis.aof.Contains(oEparEndolosInside) Then oThis.aof.Add(oEparEndolosInside)
+				' End offsets are recorded once each in oThis.PartitionEnds.
+				Dim oEparEndolosInside As Long = oEpar.Start + oEpar.Length
+				If Not oThis.PartitionEnds.Contains(oEparEndolosInside) Then oThis.PartitionEnds.Add(oEparEndolosInside)
 			Next
 			ayOut.AddRange(PartitionTypes.FindGaps(alEPar, oThis))
 		Next
@@ -140,14 +140,14 @@ Friend Module PartitionTypes
 	Private Sub RemoveDuplicates(alInput As List(Of LayoutParser.ItemReference))
 		Dim ayGuid As New Dialogs.ItemSet(Of String)
 		Dim iNit As Integer = 0
-		' Keeps the first item for each aou key. The index does not advance after a removal,
+		' Keeps the first item for each Key. The index does not advance after a removal,
 		' because the next item has moved into place.
 		Do While iNit < alInput.Count
-			If ayGuid.xv(alInput(iNit).aou) Then
+			If ayGuid.xv(alInput(iNit).Key) Then
 				alInput.RemoveAt(iNit)
 				Continue Do
 			End If
-			ayGuid.xw(alInput(iNit).aou)
+			ayGuid.xw(alInput(iNit).Key)
 			iNit += 1
 		Loop
 	End Sub
@@ -155,11 +155,11 @@ Friend Module PartitionTypes
 		Dim ayGuid As New Dialogs.ItemSet(Of String)
 		Dim iNit As Integer = 0
 		Do While iNit < alInput.Count
-			If ayGuid.xv(alInput(iNit).aou) Then
+			If ayGuid.xv(alInput(iNit).Key) Then
 				alInput.RemoveAt(iNit)
 				Continue Do
 			End If
-			ayGuid.xw(alInput(iNit).aou)
+			ayGuid.xw(alInput(iNit).Key)
 			iNit += 1
 		Loop
 	End Sub
@@ -171,18 +171,18 @@ Friend Module PartitionTypes
 			ayOUt.Add(New LayoutParser.ItemReference(0, oThis.Length, oThis, String.Empty, String.Empty))
 		Else
 			For i = 0 To ayEpar.Count - 2
-				Dim lGupta = ayEpar.Item(i + 1).cug - (ayEpar.Item(i).cug + ayEpar.Item(i).Length)
+				Dim lGupta = ayEpar.Item(i + 1).Start - (ayEpar.Item(i).Start + ayEpar.Item(i).Length)
 				' Gaps of 2097152 units or less are dropped. Overlapping neighbours give a
 				' negative gap and are dropped too.
 				If lGupta > 2097152 Then
-					ayOUt.Add(New LayoutParser.ItemReference(ayEpar(i).cug + ayEpar(i).Length, lGupta, oThis, String.Empty, String.Empty))
+					ayOUt.Add(New LayoutParser.ItemReference(ayEpar(i).Start + ayEpar(i).Length, lGupta, oThis, String.Empty, String.Empty))
 				End If
 			Next
 			Dim oLastAtLeastItIs As LayoutParser.ItemReference = ayEpar.Item(ayEpar.Count - 1)
 			' Also report the space between the last partition's end and oThis.Length.
-			Dim lGupta2 = oThis.Length - (oLastAtLeastItIs.cug + oLastAtLeastItIs.Length)
+			Dim lGupta2 = oThis.Length - (oLastAtLeastItIs.Start + oLastAtLeastItIs.Length)
 			If lGupta2 > 2097152 Then
-				ayOUt.Add(New LayoutParser.ItemReference(oLastAtLeastItIs.cug + oLastAtLeastItIs.Length, lGupta2, oThis, String.Empty, String.Empty))
+				ayOUt.Add(New LayoutParser.ItemReference(oLastAtLeastItIs.Start + oLastAtLeastItIs.Length, lGupta2, oThis, String.Empty, String.Empty))
 			End If
 		End If
 		Return ayOUt
@@ -195,25 +195,25 @@ Friend Module PartitionTypes
 		If recurs > 0 OrElse lsInLow = 0 Then ErrorLogger.Log(String.Format(ResourceDecoder.GetString(1984638634), lsInLow, lsABSOLUTE, recurs))
 		Dialogs.vv()
 		If BusyIndicator.cyi() Then Exit Sub
-		Dim oKasIk As DiskModel.BlockInfo = DiskModel.aia
+		Dim oKasIk As DiskModel.BlockInfo = DiskModel.NewBlock
 		If Not oThis.TryGetBlock(lsInLow, oKasIk) Then Exit Sub
 		' Byte 510 may be 85 or 222 and byte 511 may be 170, 187 or 173, in any pairing. This
 		' accepts more than IsValidBootSector does.
-		If Not oKasIk.ajx(510) = 85 AndAlso Not oKasIk.ajx(510) = 222 Then Exit Sub
-		If Not oKasIk.ajx(511) = 170 AndAlso Not oKasIk.ajx(511) = 187 AndAlso Not oKasIk.ajx(511) = 173 Then Exit Sub
+		If Not oKasIk.Bytes(510) = 85 AndAlso Not oKasIk.Bytes(510) = 222 Then Exit Sub
+		If Not oKasIk.Bytes(511) = 170 AndAlso Not oKasIk.Bytes(511) = 187 AndAlso Not oKasIk.Bytes(511) = 173 Then Exit Sub
 		Dim oEparEntries(3) As MbrPartitionSlot
 
 		' Every slot is validated before any is used, so one bad slot rejects the whole block and
 		' nothing from it reaches the output lists.
 		For nooMur = 0 To 3
 			With oEparEntries(nooMur)
-				Dim iSifatEpar As Byte = oKasIk.ajx(446 + (nooMur * 16))
-				.PartitionType = oKasIk.ajx(446 + (nooMur * 16) + 4)
+				Dim iSifatEpar As Byte = oKasIk.Bytes(446 + (nooMur * 16))
+				.PartitionType = oKasIk.Bytes(446 + (nooMur * 16) + 4)
 				' Field offsets within each 16-byte slot: status at +0, type at +4, start at +8,
 				' count at +12. Start and count are multiplied before the integer division, so
-				' with oThis.aoz = 4096 a start of 2048 becomes 2048 * 4096 \ 512 = 16384.
-				.StartSector = BitConverter.ToUInt32(oKasIk.ajx, (446 + (nooMur * 16) + 8)) * oThis.aoz \ 512
-				.SectorCount = BitConverter.ToUInt32(oKasIk.ajx, (446 + (nooMur * 16) + 12)) * oThis.aoz \ 512
+				' with oThis.BytesPerSector = 4096 a start of 2048 becomes 2048 * 4096 \ 512 = 16384.
+				.StartSector = BitConverter.ToUInt32(oKasIk.Bytes, (446 + (nooMur * 16) + 8)) * oThis.BytesPerSector \ 512
+				.SectorCount = BitConverter.ToUInt32(oKasIk.Bytes, (446 + (nooMur * 16) + 12)) * oThis.BytesPerSector \ 512
 				ErrorLogger.Log(ResourceDecoder.GetString(1984638708), nooMur, .PartitionType, .StartSector, .SectorCount)
 				' An empty slot must be all zero: a zero type with any start, count or status byte
 				' rejects the block.
@@ -243,12 +243,12 @@ Friend Module PartitionTypes
 				End If
 				Dim sNaam As String = PartitionTypes.GetMbrTypeDescription(.PartitionType)
 				Select Case .PartitionType
-					' These types go to alSeenByAMDerivative, and their ends go to oThis.aof,
+					' These types go to alSeenByAMDerivative, and their ends go to oThis.PartitionEnds,
 					' whatever bBerpura is.
 					Case &H83, &H8E, &HFD
 						alSeenByAMDerivative.Add(New LayoutParser.ItemReference(lsInLow + .StartSector, .SectorCount, oThis, String.Empty, String.Empty))
 						Dim lEndonos As Int64 = lsInLow + .StartSector + .SectorCount
-						If Not CBool(oThis.aof.Contains(lEndonos)) Then oThis.aof.Add(lEndonos)
+						If Not CBool(oThis.PartitionEnds.Contains(lEndonos)) Then oThis.PartitionEnds.Add(lEndonos)
 				End Select
 
 				' When bBerpura is False, types &H42 and 253 are left out of
@@ -267,7 +267,7 @@ Friend Module PartitionTypes
 				' Logical entries are relative to the boot record that holds them (lsInLow), not
 				' to lsABSOLUTE.
 				Dim oThat As New LayoutParser.ItemReference(lsInLow + .StartSector, .SectorCount, oThis, sNaam, String.Empty)
-				oThat.aor(DiskModel.db.DataStartupFirmaware)
+				oThat.SetRole(DiskModel.SectionRole.DataStartupFirmaware)
 				alSeenByAMDerivative2.Add(oThat)
 
 				ErrorLogger.Log(String.Format(ResourceDecoder.GetString(1984638498), lsInLow, nooMur, (lsInLow + .StartSector), Dialogs.wk(.SectorCount * 512), sNaam, .StartSector))
@@ -316,8 +316,8 @@ Friend Module PartitionTypes
 				ScanMbrChain(nanem, iEpar, iEpar, oParent, ayEparGua, 0, bupuSembiLLii_GimanaYa_KalauBegitu__AmbiL_Semuaa)
 				oup.AddRange(ayEparGua)
 				For Each oTurun As DiskModel.DiskSection In ayEparGua
-					Dim endolos As Int64 = CType(oTurun, LayoutParser.ItemReference).cug + CType(oTurun, LayoutParser.ItemReference).Length
-					If Not nanem.aof.Contains(endolos) Then nanem.aof.Add(endolos)
+					Dim endolos As Int64 = CType(oTurun, LayoutParser.ItemReference).Start + CType(oTurun, LayoutParser.ItemReference).Length
+					If Not nanem.PartitionEnds.Contains(endolos) Then nanem.PartitionEnds.Add(endolos)
 				Next
 			Next
 		Next
@@ -325,7 +325,7 @@ Friend Module PartitionTypes
 	End Function
 	Friend Function ReadPartitionEntries(lalInput As List(Of DiskModel.DiskSection)) As List(Of DiskModel.DiskSection)
 		Dim alUO As New List(Of DiskModel.DiskSection)
-		Dim oDsk As DiskModel.BlockInfo = DiskModel.aia
+		Dim oDsk As DiskModel.BlockInfo = DiskModel.NewBlock
 		Dim p As PartitionHeader
 		For Each oBulion In lalInput
 			' Blocks 0..1000 are tried, each as two 256-byte entries at offsets 0 and 256.
@@ -335,7 +335,7 @@ Friend Module PartitionTypes
 				If oBulion.TryGetBlock(iBulatan, oDsk) Then
 					p = New PartitionHeader
 					For iMbulatan As Integer = 0 To 1
-						oDsk.ajz(iMbulatan * 256, Marshal.SizeOf(p), p)
+						oDsk.ReadStructure(iMbulatan * 256, Marshal.SizeOf(p), p)
 						If p.IsValid() Then
 							' An entry that passes oBulion.Length is skipped; one may end exactly at it.
 							If p.GetStartOffset() + p.GetLength() > oBulion.Length Then
@@ -343,10 +343,10 @@ Friend Module PartitionTypes
 								Continue For
 							End If
 							Dim oBalik As New LayoutParser.ItemReference(p.GetStartOffset(), p.GetLength(), oBulion, p.GetLabel() & ResourceDecoder.GetString(1984652899) & p.GetPartitionTypeName(), String.Empty)
-							oBalik.aor(DiskModel.db.DataBackup)
+							oBalik.SetRole(DiskModel.SectionRole.DataBackup)
 							alUO.Add(oBalik)
-							Dim endolos As Int64 = oBalik.cug + oBalik.Length
-							If Not oBulion.aof.Contains(endolos) Then oBulion.aof.Add(endolos)
+							Dim endolos As Int64 = oBalik.Start + oBalik.Length
+							If Not oBulion.PartitionEnds.Contains(endolos) Then oBulion.PartitionEnds.Add(endolos)
 							ErrorLogger.Log(ResourceDecoder.GetString(1984636970))
 						End If
 					Next
@@ -356,8 +356,8 @@ Friend Module PartitionTypes
 		Return alUO
 	End Function
 	Friend Function IsValidBootSector(ByVal ay As DiskModel.BlockInfo) As Boolean
-		If ay.ajx(510) = 85 AndAlso ay.ajx(511) = 170 Then Return True
-		If ay.ajx(510) = 222 AndAlso ay.ajx(511) = 173 Then Return True
+		If ay.Bytes(510) = 85 AndAlso ay.Bytes(511) = 170 Then Return True
+		If ay.Bytes(510) = 222 AndAlso ay.Bytes(511) = 173 Then Return True
 		Return False
 	End Function
 	Friend Function IsValidBootSector(ByVal by() As Byte) As Boolean

@@ -4,7 +4,7 @@ Public Class PartitionTests
   End Function
 
   Private Shared Function Starts(sections As List(Of DiskModel.DiskSection)) As IEnumerable(Of Long)
-    Return sections.Select(Function(section) CType(section, LayoutParser.ItemReference).cug)
+    Return sections.Select(Function(section) CType(section, LayoutParser.ItemReference).Start)
   End Function
 
   ' A disk of the given blocks with boot records; each slot is {block, slot, type, start, count, status}, the status optional.
