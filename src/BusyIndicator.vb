@@ -22,7 +22,7 @@ Friend Module BusyIndicator
   End Sub
 
   ' True once the user has pressed Cancel.
-  Friend Function cyi() As Boolean
+  Friend Function IsCancelled() As Boolean
     Return _cancelled
   End Function
 End Module

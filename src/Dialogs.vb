@@ -13,28 +13,28 @@ Friend Module Dialogs
   Friend NotInheritable Class ItemSet(Of T)
     Private ReadOnly _items As New HashSet(Of T)
 
-    Friend Function xv(ByVal item As T) As Boolean
+    Friend Function Contains(ByVal item As T) As Boolean
       Return _items.Contains(item)
     End Function
 
-    Friend Sub xw(ByVal item As T)
+    Friend Sub Add(ByVal item As T)
       _items.Add(item)
     End Sub
   End Class
 
   ' Lets the window repaint during a long scan.
-  Friend Sub vv()
+  Friend Sub DoEvents()
     Application.DoEvents()
   End Sub
 
   ' A big-endian field that was loaded as little-endian.
-  Friend Function wf(ByVal value As UInt32) As Long
+  Friend Function FromBigEndian(ByVal value As UInt32) As Long
     Dim bytes() As Byte = BitConverter.GetBytes(value)
     Array.Reverse(bytes)
     Return BitConverter.ToUInt32(bytes, 0)
   End Function
 
-  Friend Function wk(ByVal bytes As Long) As String
+  Friend Function FormatSize(ByVal bytes As Long) As String
     Dim unit As Integer = CInt(Math.Min(4, Math.Floor(Math.Log(Math.Max(bytes, 1), 1024))))
     Return (bytes / 1024 ^ unit).ToString("0.##") & " " & {"B", "KB", "MB", "GB", "TB"}(unit)
   End Function

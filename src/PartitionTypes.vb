@@ -103,10 +103,10 @@ Friend Module PartitionTypes
 				alOfs.Add(iSekt)
 			Next
 			For Each iOfs As Long In alOfs
-				Dialogs.vv()
+				Dialogs.DoEvents()
 				' On cancel, the partitions found so far are returned, without the final duplicate
 				' removal.
-				If BusyIndicator.cyi() Then Return alFound
+				If BusyIndicator.IsCancelled() Then Return alFound
 				If oThis.TryGetBlock(iOfs, oDsk) Then
 					' Only four 128-byte entries, 512 bytes, are read from each block.
 					For iPartNa As Integer = 0 To 3
@@ -143,11 +143,11 @@ Friend Module PartitionTypes
 		' Keeps the first item for each Key. The index does not advance after a removal,
 		' because the next item has moved into place.
 		Do While iNit < alInput.Count
-			If ayGuid.xv(alInput(iNit).Key) Then
+			If ayGuid.Contains(alInput(iNit).Key) Then
 				alInput.RemoveAt(iNit)
 				Continue Do
 			End If
-			ayGuid.xw(alInput(iNit).Key)
+			ayGuid.Add(alInput(iNit).Key)
 			iNit += 1
 		Loop
 	End Sub
@@ -155,11 +155,11 @@ Friend Module PartitionTypes
 		Dim ayGuid As New Dialogs.ItemSet(Of String)
 		Dim iNit As Integer = 0
 		Do While iNit < alInput.Count
-			If ayGuid.xv(alInput(iNit).Key) Then
+			If ayGuid.Contains(alInput(iNit).Key) Then
 				alInput.RemoveAt(iNit)
 				Continue Do
 			End If
-			ayGuid.xw(alInput(iNit).Key)
+			ayGuid.Add(alInput(iNit).Key)
 			iNit += 1
 		Loop
 	End Sub
@@ -193,8 +193,8 @@ Friend Module PartitionTypes
 		' The depth limit stops a chain whose links point back to an earlier record.
 		If recurs > MaxForCircularReference Then Exit Sub
 		If recurs > 0 OrElse lsInLow = 0 Then ErrorLogger.Log(String.Format(ResourceDecoder.GetString(1984638634), lsInLow, lsABSOLUTE, recurs))
-		Dialogs.vv()
-		If BusyIndicator.cyi() Then Exit Sub
+		Dialogs.DoEvents()
+		If BusyIndicator.IsCancelled() Then Exit Sub
 		Dim oKasIk As DiskModel.BlockInfo = DiskModel.NewBlock
 		If Not oThis.TryGetBlock(lsInLow, oKasIk) Then Exit Sub
 		' Byte 510 may be 85 or 222 and byte 511 may be 170, 187 or 173, in any pairing. This
@@ -270,7 +270,7 @@ Friend Module PartitionTypes
 				oThat.SetRole(DiskModel.SectionRole.DataStartupFirmaware)
 				alSeenByAMDerivative2.Add(oThat)
 
-				ErrorLogger.Log(String.Format(ResourceDecoder.GetString(1984638498), lsInLow, nooMur, (lsInLow + .StartSector), Dialogs.wk(.SectorCount * 512), sNaam, .StartSector))
+				ErrorLogger.Log(String.Format(ResourceDecoder.GetString(1984638498), lsInLow, nooMur, (lsInLow + .StartSector), Dialogs.FormatSize(.SectorCount * 512), sNaam, .StartSector))
 
 			End With
 
@@ -330,8 +330,8 @@ Friend Module PartitionTypes
 		For Each oBulion In lalInput
 			' Blocks 0..1000 are tried, each as two 256-byte entries at offsets 0 and 256.
 			For iBulatan As Integer = 0 To 1000
-				Dialogs.vv()
-				If BusyIndicator.cyi() Then Return alUO
+				Dialogs.DoEvents()
+				If BusyIndicator.IsCancelled() Then Return alUO
 				If oBulion.TryGetBlock(iBulatan, oDsk) Then
 					p = New PartitionHeader
 					For iMbulatan As Integer = 0 To 1
@@ -398,10 +398,10 @@ Friend Module PartitionTypes
 		Public Sub New()
 		End Sub
 		Friend Function GetStartOffset() As Int64
-			Return Dialogs.wf(PhysicalStart)
+			Return Dialogs.FromBigEndian(PhysicalStart)
 		End Function
 		Friend Function GetLength() As Int64
-			Return Dialogs.wf(BlockCount)
+			Return Dialogs.FromBigEndian(BlockCount)
 		End Function
 		Friend Function GetPartitionTypeName() As String
 			Dim sType As String = PartitionType.Trim.ToUpper
@@ -418,16 +418,16 @@ Friend Module PartitionTypes
 		End Function
 		Friend Function IsValid() As Boolean
 			If Signature <> &H4D50 Then Return False
-			If Dialogs.wf(MapBlockCount) = 0 Then
+			If Dialogs.FromBigEndian(MapBlockCount) = 0 Then
 				ErrorLogger.Log(ResourceDecoder.GetString(1984641032))
 				Return False
 			End If
-			If Dialogs.wf(PhysicalStart) = 0 Then
+			If Dialogs.FromBigEndian(PhysicalStart) = 0 Then
 				ErrorLogger.Log(ResourceDecoder.GetString(1984641149))
 				Return False
 			End If
-			If Dialogs.wf(DataCount) > Dialogs.wf(BlockCount) Then
-				ErrorLogger.Log(ResourceDecoder.GetString(1984641137), Dialogs.wf(DataCount), Dialogs.wf(BlockCount))
+			If Dialogs.FromBigEndian(DataCount) > Dialogs.FromBigEndian(BlockCount) Then
+				ErrorLogger.Log(ResourceDecoder.GetString(1984641137), Dialogs.FromBigEndian(DataCount), Dialogs.FromBigEndian(BlockCount))
 				Return False
 			End If
 			' Types in the exclusion list of GetPartitionTypeName come back empty and so make the
@@ -470,44 +470,44 @@ Friend Module PartitionTypes
 			' Spans above 2199023255552 (2^41) sectors are rejected.
 			If EndLba - StartLba > 2199023255552D Then Return False
 			Dim aa As New Dialogs.ItemSet(Of String)
-			aa.xw(ResourceDecoder.GetString(1984641099))
-			aa.xw(ResourceDecoder.GetString(1984641950))
-			aa.xw(ResourceDecoder.GetString(1984642033))
-			aa.xw(ResourceDecoder.GetString(1984641988))
-			aa.xw(ResourceDecoder.GetString(1984641823))
-			aa.xw(ResourceDecoder.GetString(1984641906))
-			aa.xw(ResourceDecoder.GetString(1984641861))
-			aa.xw(ResourceDecoder.GetString(1984641688))
-			aa.xw(ResourceDecoder.GetString(1984641779))
-			aa.xw(ResourceDecoder.GetString(1984641734))
-			aa.xw(ResourceDecoder.GetString(1984641561))
-			aa.xw(ResourceDecoder.GetString(1984641644))
-			aa.xw(ResourceDecoder.GetString(1984641607))
-			aa.xw(ResourceDecoder.GetString(1984640410))
-			aa.xw(ResourceDecoder.GetString(1984640493))
-			aa.xw(ResourceDecoder.GetString(1984640448))
-			aa.xw(ResourceDecoder.GetString(1984640283))
-			aa.xw(ResourceDecoder.GetString(1984642033))
-			aa.xw(ResourceDecoder.GetString(1984640366))
-			aa.xw(ResourceDecoder.GetString(1984640321))
-			aa.xw(ResourceDecoder.GetString(1984640148))
+			aa.Add(ResourceDecoder.GetString(1984641099))
+			aa.Add(ResourceDecoder.GetString(1984641950))
+			aa.Add(ResourceDecoder.GetString(1984642033))
+			aa.Add(ResourceDecoder.GetString(1984641988))
+			aa.Add(ResourceDecoder.GetString(1984641823))
+			aa.Add(ResourceDecoder.GetString(1984641906))
+			aa.Add(ResourceDecoder.GetString(1984641861))
+			aa.Add(ResourceDecoder.GetString(1984641688))
+			aa.Add(ResourceDecoder.GetString(1984641779))
+			aa.Add(ResourceDecoder.GetString(1984641734))
+			aa.Add(ResourceDecoder.GetString(1984641561))
+			aa.Add(ResourceDecoder.GetString(1984641644))
+			aa.Add(ResourceDecoder.GetString(1984641607))
+			aa.Add(ResourceDecoder.GetString(1984640410))
+			aa.Add(ResourceDecoder.GetString(1984640493))
+			aa.Add(ResourceDecoder.GetString(1984640448))
+			aa.Add(ResourceDecoder.GetString(1984640283))
+			aa.Add(ResourceDecoder.GetString(1984642033))
+			aa.Add(ResourceDecoder.GetString(1984640366))
+			aa.Add(ResourceDecoder.GetString(1984640321))
+			aa.Add(ResourceDecoder.GetString(1984640148))
 			' New Guid throws unless the array holds 16 bytes, and that case counts as not
 			' recognized.
-			Try : Return aa.xv(New Guid(TypeGuid).ToString.ToUpper)
+			Try : Return aa.Contains(New Guid(TypeGuid).ToString.ToUpper)
 			Catch : Return False
 			End Try
 		End Function
 		Friend Function IsDataPartition() As Boolean
 			Try
 				Dim aymule As New Dialogs.ItemSet(Of String)
-				aymule.xw(ResourceDecoder.GetString(1984641950))
-				aymule.xw(ResourceDecoder.GetString(1984641988))
-				aymule.xw(ResourceDecoder.GetString(1984641688))
-				aymule.xw(ResourceDecoder.GetString(1984641779))
-				aymule.xw(ResourceDecoder.GetString(1984641644))
-				aymule.xw(ResourceDecoder.GetString(1984641607))
+				aymule.Add(ResourceDecoder.GetString(1984641950))
+				aymule.Add(ResourceDecoder.GetString(1984641988))
+				aymule.Add(ResourceDecoder.GetString(1984641688))
+				aymule.Add(ResourceDecoder.GetString(1984641779))
+				aymule.Add(ResourceDecoder.GetString(1984641644))
+				aymule.Add(ResourceDecoder.GetString(1984641607))
 				' Only types in both lists count as data partitions.
-				Return IsRecognizedPartition() AndAlso aymule.xv(New Guid(TypeGuid).ToString.ToUpper)
+				Return IsRecognizedPartition() AndAlso aymule.Contains(New Guid(TypeGuid).ToString.ToUpper)
 			Catch : Return False
 			End Try
 		End Function
