@@ -29,7 +29,7 @@ Friend NotInheritable Class ArrayValue
   Public Overrides Function Clone() As ContentBase
     Dim r As New ArrayValue
     r.SetArray(Me.GetArray)
-    r.For_Reuse_CopyAttributesFrom(Me.GetAttributes)
+    r.CopyAttributesFrom(Me.GetAttributes)
     Return r
   End Function
 
@@ -42,7 +42,7 @@ Friend NotInheritable Class ArrayValue
   ''' by reference.
   ''' </summary>
   Public Overrides Function Assign(expr As ContentBase) As ContentBase
-    For_Reuse_CopyAttributesFrom(expr.GetAttributes)
+    CopyAttributesFrom(expr.GetAttributes)
     Select Case expr.GetKind
       Case 18
         Me.SetArray(DirectCast(expr, ArrayRef).GetReference)

@@ -31,7 +31,7 @@ Friend NotInheritable Class BoolValue
   ''' nonzero, so 1 and -1 both give True.
   ''' </summary>
   Public Overrides Function Assign(expr As ContentBase) As ContentBase
-    For_Reuse_CopyAttributesFrom(expr.GetAttributes)
+    CopyAttributesFrom(expr.GetAttributes)
     Select Case expr.GetKind
       Case 6
         Me.SetFlag(DirectCast(expr, BoolValue).GetFlag)
@@ -76,7 +76,7 @@ Friend NotInheritable Class BoolValue
   Public Overrides Function Clone() As ContentBase
     Dim r As New BoolValue
     r.SetFlag(Me.GetFlag)
-    r.For_Reuse_CopyAttributesFrom(Me.GetAttributes)
+    r.CopyAttributesFrom(Me.GetAttributes)
     Return r
   End Function
 End Class

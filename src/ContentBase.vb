@@ -24,7 +24,7 @@ Friend MustInherit Class ContentBase
     Return _attributes
   End Function
 
-  Public Sub For_Reuse_CopyAttributesFrom(attributes As Dictionary(Of String, Object))
+  Public Sub CopyAttributesFrom(attributes As Dictionary(Of String, Object))
     _attributes = New Dictionary(Of String, Object)(attributes)
   End Sub
 End Class

@@ -33,7 +33,7 @@ Friend NotInheritable Class FieldValue
   ''' Only another FieldValue is accepted. Any other kind throws after the attributes are copied.
   ''' </summary>
   Public Overrides Function Assign(expr As ContentBase) As ContentBase
-    For_Reuse_CopyAttributesFrom(expr.GetAttributes)
+    CopyAttributesFrom(expr.GetAttributes)
     Select Case expr.GetKind
       Case 7
         Me.SetTarget(DirectCast(expr, FieldValue).GetTarget)
@@ -52,7 +52,7 @@ Friend NotInheritable Class FieldValue
     Dim r As New FieldValue
     r.SetTarget(Me.GetTarget)
     r.SetField(Me.GetField)
-    r.For_Reuse_CopyAttributesFrom(Me.GetAttributes)
+    r.CopyAttributesFrom(Me.GetAttributes)
     Return r
   End Function
 End Class

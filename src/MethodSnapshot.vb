@@ -32,11 +32,11 @@ Friend NotInheritable Class MethodSnapshot
     End Function
 
     ''' <summary>
-    ''' For_Reuse_CopyAttributesFrom runs before the kind check, so it has already taken effect when a kind other than 0
+    ''' CopyAttributesFrom runs before the kind check, so it has already taken effect when a kind other than 0
     ''' throws.
     ''' </summary>
     Public Overrides Function Assign(other As ContentBase) As ContentBase
-        For_Reuse_CopyAttributesFrom(other.GetAttributes())
+        CopyAttributesFrom(other.GetAttributes())
         Select Case other.GetKind()
             Case 0
                 SetMethod(CType(other, MethodSnapshot).GetMethod())
@@ -49,7 +49,7 @@ Friend NotInheritable Class MethodSnapshot
     Public Overrides Function Clone() As ContentBase
         Dim result As New MethodSnapshot
         result.SetMethod(m_value)
-        result.For_Reuse_CopyAttributesFrom(GetAttributes())
+        result.CopyAttributesFrom(GetAttributes())
         Return result
     End Function
 End Class

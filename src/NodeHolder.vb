@@ -13,11 +13,11 @@ Friend NotInheritable Class NodeHolder
 		Return 10
 	End Function
 	''' <summary>
-	''' For_Reuse_CopyAttributesFrom runs before the kind check, so it has already taken effect when a kind other than 10
+	''' CopyAttributesFrom runs before the kind check, so it has already taken effect when a kind other than 10
 	''' throws ArgumentOutOfRangeException.
 	''' </summary>
 	Public Overrides Function Assign(other As ContentBase) As ContentBase
-		For_Reuse_CopyAttributesFrom(other.GetAttributes())
+		CopyAttributesFrom(other.GetAttributes())
 		Select Case other.GetKind()
 			Case 10
 				SetTarget(CType(other, NodeHolder).GetTarget())
@@ -29,7 +29,7 @@ Friend NotInheritable Class NodeHolder
 	Public Overrides Function Clone() As ContentBase
 		Dim result As New NodeHolder
 		result.SetTarget(GetTarget())
-		result.For_Reuse_CopyAttributesFrom(GetAttributes())
+		result.CopyAttributesFrom(GetAttributes())
 		Return result
 	End Function
 End Class

@@ -60,7 +60,7 @@ Friend NotInheritable Class ShortValue
   Public Overrides Function Clone() As ContentBase
     Dim r As New ShortValue
     r.SetValue(Me.GetValue)
-    r.For_Reuse_CopyAttributesFrom(Me.GetAttributes)
+    r.CopyAttributesFrom(Me.GetAttributes)
     Return r
   End Function
 
@@ -72,7 +72,7 @@ Friend NotInheritable Class ShortValue
   ''' Attributes are copied before the kind check.
   ''' </summary>
   Public Overrides Function Assign(expr As ContentBase) As ContentBase
-    For_Reuse_CopyAttributesFrom(expr.GetAttributes)
+    CopyAttributesFrom(expr.GetAttributes)
     Select Case expr.GetKind
       Case 6
         ' Convert.ToByte maps True to 1, not to VB's -1.
