@@ -194,9 +194,9 @@ Friend Module DiskModel
 			End Try
 		End Function
 
-		' With lock, other writers are kept out until ApplyValidation or the next Validate.
+		' With lock, other writers are kept out until Release or the next Validate.
 		Friend Function Validate(ByVal lock As Boolean, ByRef heldHandles As List(Of IntPtr)) As Boolean
-			ApplyValidation(heldHandles)
+			Release(heldHandles)
 			Try
 				_held = New FileStream(_path, FileMode.Open, FileAccess.ReadWrite, If(lock, FileShare.Read, FileShare.ReadWrite))
 			Catch ex As Exception
@@ -206,7 +206,7 @@ Friend Module DiskModel
 			Return True
 		End Function
 
-		Friend Sub ApplyValidation(ByVal heldHandles As List(Of IntPtr))
+		Friend Sub Release(ByVal heldHandles As List(Of IntPtr))
 			_held?.Dispose()
 			_held = Nothing
 		End Sub

@@ -27,7 +27,7 @@ Partial Class MainForm
     Me.StatusBar = New System.Windows.Forms.StatusStrip()
     Me.StatusLabel = New System.Windows.Forms.ToolStripStatusLabel()
     Me.ToolBar = New System.Windows.Forms.ToolStrip()
-    Me.PuzzleSelector = New System.Windows.Forms.ToolStripComboBox()
+    Me.DeviceSelector = New System.Windows.Forms.ToolStripComboBox()
     Me.StartButton = New System.Windows.Forms.ToolStripButton()
     Me.AbandonButton = New System.Windows.Forms.ToolStripButton()
     Me.HelpButton = New System.Windows.Forms.ToolStripButton()
@@ -58,19 +58,19 @@ Partial Class MainForm
     'ToolBar
     '
     Me.ToolBar.ImageScalingSize = New System.Drawing.Size(48, 48)
-    Me.ToolBar.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.PuzzleSelector, Me.StartButton, Me.AbandonButton, Me.HelpButton})
+    Me.ToolBar.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.DeviceSelector, Me.StartButton, Me.AbandonButton, Me.HelpButton})
     Me.ToolBar.Location = New System.Drawing.Point(0, 0)
     Me.ToolBar.Name = ResourceDecoder.GetString(1984645750)
     Me.ToolBar.Size = New System.Drawing.Size(711, 70)
     Me.ToolBar.TabIndex = 1
     Me.ToolBar.Text = ResourceDecoder.GetString(1984645750)
     '
-    'PuzzleSelector
+    'DeviceSelector
     '
-    Me.PuzzleSelector.AutoSize = False
-    Me.PuzzleSelector.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
-    Me.PuzzleSelector.Name = ResourceDecoder.GetString(1984645735)
-    Me.PuzzleSelector.Size = New System.Drawing.Size(121, 23)
+    Me.DeviceSelector.AutoSize = False
+    Me.DeviceSelector.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
+    Me.DeviceSelector.Name = ResourceDecoder.GetString(1984645735)
+    Me.DeviceSelector.Size = New System.Drawing.Size(121, 23)
     '
     'StartButton
     '
@@ -148,7 +148,7 @@ Partial Class MainForm
   End Sub
   Friend WithEvents StatusBar As System.Windows.Forms.StatusStrip
   Friend WithEvents ToolBar As System.Windows.Forms.ToolStrip
-  Friend WithEvents PuzzleSelector As System.Windows.Forms.ToolStripComboBox
+  Friend WithEvents DeviceSelector As System.Windows.Forms.ToolStripComboBox
   Friend WithEvents StartButton As System.Windows.Forms.ToolStripButton
   Friend WithEvents AbandonButton As System.Windows.Forms.ToolStripButton
   Friend WithEvents HelpButton As System.Windows.Forms.ToolStripButton

@@ -3,8 +3,8 @@ Public NotInheritable Class MainForm
   ''' <summary>
   ''' Entry i of this list belongs to selector item i + 1, because item 0 is a placeholder.
   ''' </summary>
-  Private _games As New List(Of DiskModel.DeviceBase)()
-  Private _lastCursorPosOpt As List(Of IntPtr) = Nothing
+  Private _devices As New List(Of DiskModel.DeviceBase)()
+  Private _heldHandles As List(Of IntPtr) = Nothing
 
   Private Sub MainForm_Load(sender As Object, e As EventArgs) Handles Me.Load
     ' Only the first matching argument matters. The match is case-insensitive because the argument
@@ -19,60 +19,60 @@ Public NotInheritable Class MainForm
     LocalizationHelper.ApplyLanguage(Me)
     Me.Text = LocalizationHelper.TranslateText(ResourceDecoder.GetString(1984645161)) & _
       ResourceDecoder.GetString(1984652899) & _
-      CStr(BuildInfo.GetVersion()) & _
+      BuildInfo.GetVersion() & _
       ResourceDecoder.GetString(1984652899) & _
       LocalizationHelper.TranslateText(ResourceDecoder.GetString(1984645140))
 
     ' The list is rebuilt from scratch so that a second load cannot duplicate entries.
-    _games = New List(Of DiskModel.DeviceBase)()
-    Dim investigatesPos As List(Of IntPtr) = Nothing
+    _devices = New List(Of DiskModel.DeviceBase)()
+    Dim heldHandles As List(Of IntPtr) = Nothing
 
     'Load list
     Call Catalog.LoadEntries(False)
     For Each entry As DiskModel.DiskSection In Catalog.Entries
-      _games.Add(entry)
+      _devices.Add(entry)
     Next
 
     'Setup list
-    Me.PuzzleSelector.Items.Clear()
+    Me.DeviceSelector.Items.Clear()
     ' The placeholder must stay at index 0, or the SelectedIndex - 1 mapping in StartButton_Click
     ' picks the wrong device.
-    Me.PuzzleSelector.Items.Add(LocalizationHelper.TranslateText(ResourceDecoder.GetString(1984645236)))
+    Me.DeviceSelector.Items.Add(LocalizationHelper.TranslateText(ResourceDecoder.GetString(1984645236)))
 
-    For Each entry As DiskModel.DeviceBase In _games
-      Dim languageEntry As String = entry.GetDisplayName & _
+    For Each entry As DiskModel.DeviceBase In _devices
+      Dim itemText As String = entry.GetDisplayName & _
         ResourceDecoder.GetString(1984645205) & _
         LocalizationHelper.TranslateText(ResourceDecoder.GetString(1984645198)) & _
         ResourceDecoder.GetString(1984645187) & _
         entry.GetPath
       ' An entry that fails validation is still listed, with a suffix, which keeps selector
-      ' indices aligned with _games.
-      If entry.Validate(False, investigatesPos) Then
-        entry.ApplyValidation(investigatesPos)
+      ' indices aligned with _devices.
+      If entry.Validate(False, heldHandles) Then
+        entry.Release(heldHandles)
       Else
-        languageEntry &= ResourceDecoder.GetString(1984652899) & LocalizationHelper.TranslateText(ResourceDecoder.GetString(1984646068))
+        itemText &= ResourceDecoder.GetString(1984652899) & LocalizationHelper.TranslateText(ResourceDecoder.GetString(1984646068))
       End If
-      Me.PuzzleSelector.Items.Add(languageEntry)
+      Me.DeviceSelector.Items.Add(itemText)
     Next
 
     ' Selecting the placeholder leaves Start disabled until the user picks a real entry.
-    Me.PuzzleSelector.SelectedIndex = 0
+    Me.DeviceSelector.SelectedIndex = 0
 
     'autoresize
     Dim measureImage As New Bitmap(100, 100)
     Dim p As Graphics = Graphics.FromImage(measureImage)
     Dim maxSize As Integer = 0
-    For Each item As String In PuzzleSelector.Items
+    For Each item As String In DeviceSelector.Items
       ' The 10000-pixel layout width keeps long names from wrapping, so the measured width is the
       ' single-line width.
-      Dim itemWidth As Integer = p.MeasureString(item, PuzzleSelector.Font, 10000).Width
+      Dim itemWidth As Integer = p.MeasureString(item, DeviceSelector.Font, 10000).Width
 
       maxSize = Math.Max(maxSize, itemWidth)
     Next
     p.Dispose()
     measureImage.Dispose()
     ' 50 pixels of room are added beyond the widest item text.
-    Me.PuzzleSelector.Width = maxSize + 50
+    Me.DeviceSelector.Width = maxSize + 50
 
     'final
     Me.HideTimer.Enabled = True
@@ -83,7 +83,7 @@ Public NotInheritable Class MainForm
   ''' Fills the shared list dialog with device properties and matching types. Returns True only when
   ''' the user closes it with OK.
   ''' </summary>
-  Private Function start_prepare_recording_ui() As Boolean
+  Private Function show_start_dialog() As Boolean
     'open analyzer ui
     BusyIndicator.ShowMessage(LocalizationHelper.TranslateText(ResourceDecoder.GetString(1984646017)), False, False, Nothing, False)
     Dim itm As ListViewItem
@@ -257,9 +257,9 @@ Public NotInheritable Class MainForm
       RefreshTimer.Enabled = False
       BadBlockScanner.WaitForStop()
 
-      StartButton.Enabled = PuzzleSelector.SelectedIndex > 0
+      StartButton.Enabled = DeviceSelector.SelectedIndex > 0
       AbandonButton.Enabled = False
-      PuzzleSelector.Enabled = True
+      DeviceSelector.Enabled = True
       MessageBox.Show(Me, LocalizationHelper.TranslateText(ResourceDecoder.GetString(1984645807)), LocalizationHelper.TranslateText(ResourceDecoder.GetString(1984645783)), MessageBoxButtons.OK, MessageBoxIcon.Information)
     End If
   End Sub
@@ -280,8 +280,8 @@ Public NotInheritable Class MainForm
     BadBlockScanner.WaitForStop()
 
     AbandonButton.Enabled = False
-    StartButton.Enabled = PuzzleSelector.SelectedIndex > 0
-    PuzzleSelector.Enabled = True
+    StartButton.Enabled = DeviceSelector.SelectedIndex > 0
+    DeviceSelector.Enabled = True
     MessageBox.Show(Me, LocalizationHelper.TranslateText(ResourceDecoder.GetString(1984645770)), LocalizationHelper.TranslateText(ResourceDecoder.GetString(1984645852)), MessageBoxButtons.OK, MessageBoxIcon.Information)
   End Sub
 
@@ -290,9 +290,9 @@ Public NotInheritable Class MainForm
     AppHost.GetInstance.GetPreviewWindow.Hide()
   End Sub
 
-  Private Sub PuzzleSelector_SelectedIndexChanged(sender As Object, e As EventArgs) Handles PuzzleSelector.SelectedIndexChanged
-    StartButton.Enabled = PuzzleSelector.SelectedIndex > 0
-    If PuzzleSelector.SelectedIndex > 0 Then
+  Private Sub PuzzleSelector_SelectedIndexChanged(sender As Object, e As EventArgs) Handles DeviceSelector.SelectedIndexChanged
+    StartButton.Enabled = DeviceSelector.SelectedIndex > 0
+    If DeviceSelector.SelectedIndex > 0 Then
       StatusLabel.Text = LocalizationHelper.TranslateText(ResourceDecoder.GetString(1984646048))
     Else
       StatusLabel.Text = LocalizationHelper.TranslateText(ResourceDecoder.GetString(1984646036))
@@ -301,16 +301,16 @@ Public NotInheritable Class MainForm
 
   Private Sub StartButton_Click(sender As Object, e As EventArgs) Handles StartButton.Click
     Try
-      BadBlockScanner._device = _games(PuzzleSelector.SelectedIndex - 1)
+      BadBlockScanner._device = _devices(DeviceSelector.SelectedIndex - 1)
       ' The form stays disabled during preparation. The Finally block re-enables it on every path,
       ' including early Return and exceptions.
       Me.Enabled = False
-      If Not start_prepare_recording_ui() Then
+      If Not show_start_dialog() Then
         Return
       End If
       ' AndAlso means the question is asked only when validation fails. Answering No cancels the
       ' start.
-      If Not BadBlockScanner._device.Validate(True, _lastCursorPosOpt) AndAlso _
+      If Not BadBlockScanner._device.Validate(True, _heldHandles) AndAlso _
         MessageBox.Show(Me, LocalizationHelper.TranslateText(ResourceDecoder.GetString(1984645948)) & _
           ResourceDecoder.GetString(1984652899) & _
           LocalizationHelper.TranslateText(ResourceDecoder.GetString(1984645896)) & _
@@ -323,7 +323,7 @@ Public NotInheritable Class MainForm
       ' The buttons are toggled before Start, so a second click cannot start another scan.
       StartButton.Enabled = False
       AbandonButton.Enabled = True
-      PuzzleSelector.Enabled = False
+      DeviceSelector.Enabled = False
       BadBlockScanner.Start()
       RefreshTimer.Enabled = True
     Catch ex As Exception

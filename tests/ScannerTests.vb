@@ -53,7 +53,7 @@ Public Class ScannerTests
     Dim dialog As ListDialog = AppHost.GetInstance.GetListDialog
     Using form As New MainForm
       form.Show()
-      form.PuzzleSelector.SelectedIndex = 1
+      form.DeviceSelector.SelectedIndex = 1
       ' Cancel starts nothing.
       Assert.Equal(1, ClosingMessages(AddressOf form.StartButton.PerformClick))
       Assert.Equal({"1984651002", "disk.img", "1984650438", disk.GetPath, "1984652625", "DiskImage"}, Texts(dialog.GetPropertyList.Items))
@@ -84,8 +84,8 @@ Public Class ScannerTests
     Dim disk As DiskModel.DeviceBase = Device(4)
     Using form As New MainForm
       form.Show()
-      Assert.Equal({"1984645236", "disk.img" & "1984645205" & "1984645198" & "1984645187" & disk.GetPath}, form.PuzzleSelector.Items.Cast(Of String))
-      form.PuzzleSelector.SelectedIndex = 1
+      Assert.Equal({"1984645236", "disk.img" & "1984645205" & "1984645198" & "1984645187" & disk.GetPath}, form.DeviceSelector.Items.Cast(Of String))
+      form.DeviceSelector.SelectedIndex = 1
       Assert.True(form.StartButton.Enabled)
       Assert.Equal(1, ClosingMessages(AddressOf form.HelpButton.PerformClick))
       ' The board's bitmap follows the board's size.
