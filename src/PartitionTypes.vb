@@ -129,8 +129,8 @@ Friend Module PartitionTypes
 			For Each oEpar As LayoutParser.ItemReference In alEPar
 				alFound.Add(oEpar)
 				' End offsets are recorded once each in oThis.PartitionEnds.
-				Dim oEparEndolosInside As Long = oEpar.Start + oEpar.Length
-				If Not oThis.PartitionEnds.Contains(oEparEndolosInside) Then oThis.PartitionEnds.Add(oEparEndolosInside)
+				Dim lEnd As Long = oEpar.Start + oEpar.Length
+				If Not oThis.PartitionEnds.Contains(lEnd) Then oThis.PartitionEnds.Add(lEnd)
 			Next
 			ayOut.AddRange(PartitionTypes.FindGaps(alEPar, oThis))
 		Next
@@ -171,106 +171,106 @@ Friend Module PartitionTypes
 			ayOUt.Add(New LayoutParser.ItemReference(0, oThis.Length, oThis, String.Empty, String.Empty))
 		Else
 			For i = 0 To ayEpar.Count - 2
-				Dim lGupta = ayEpar.Item(i + 1).Start - (ayEpar.Item(i).Start + ayEpar.Item(i).Length)
+				Dim lGap = ayEpar.Item(i + 1).Start - (ayEpar.Item(i).Start + ayEpar.Item(i).Length)
 				' Gaps of 2097152 units or less are dropped. Overlapping neighbours give a
 				' negative gap and are dropped too.
-				If lGupta > 2097152 Then
-					ayOUt.Add(New LayoutParser.ItemReference(ayEpar(i).Start + ayEpar(i).Length, lGupta, oThis, String.Empty, String.Empty))
+				If lGap > 2097152 Then
+					ayOUt.Add(New LayoutParser.ItemReference(ayEpar(i).Start + ayEpar(i).Length, lGap, oThis, String.Empty, String.Empty))
 				End If
 			Next
-			Dim oLastAtLeastItIs As LayoutParser.ItemReference = ayEpar.Item(ayEpar.Count - 1)
+			Dim oLast As LayoutParser.ItemReference = ayEpar.Item(ayEpar.Count - 1)
 			' Also report the space between the last partition's end and oThis.Length.
-			Dim lGupta2 = oThis.Length - (oLastAtLeastItIs.Start + oLastAtLeastItIs.Length)
-			If lGupta2 > 2097152 Then
-				ayOUt.Add(New LayoutParser.ItemReference(oLastAtLeastItIs.Start + oLastAtLeastItIs.Length, lGupta2, oThis, String.Empty, String.Empty))
+			Dim lEndGap = oThis.Length - (oLast.Start + oLast.Length)
+			If lEndGap > 2097152 Then
+				ayOUt.Add(New LayoutParser.ItemReference(oLast.Start + oLast.Length, lEndGap, oThis, String.Empty, String.Empty))
 			End If
 		End If
 		Return ayOUt
 	End Function
-	Private Sub ScanMbrChain(ByVal oThis As DiskModel.DiskSection, ByVal lsInLow As Long, ByVal lsABSOLUTE As Long, ByVal alSeenByAMDerivative As List(Of DiskModel.DiskSection), ByVal alSeenByAMDerivative2 As List(Of DiskModel.DiskSection), ByVal recurs As Int32, ByVal bBerpura As Boolean)
+	Private Sub ScanMbrChain(ByVal oThis As DiskModel.DiskSection, ByVal lsRecord As Long, ByVal lsABSOLUTE As Long, ByVal alLinuxParts As List(Of DiskModel.DiskSection), ByVal alParts As List(Of DiskModel.DiskSection), ByVal recurs As Int32, ByVal bIncludeAll As Boolean)
 		Trace.Assert(oThis IsNot Nothing, ResourceDecoder.GetString(1984638641))
 		Const MaxForCircularReference = 100
 		' The depth limit stops a chain whose links point back to an earlier record.
 		If recurs > MaxForCircularReference Then Exit Sub
-		If recurs > 0 OrElse lsInLow = 0 Then ErrorLogger.Log(String.Format(ResourceDecoder.GetString(1984638634), lsInLow, lsABSOLUTE, recurs))
+		If recurs > 0 OrElse lsRecord = 0 Then ErrorLogger.Log(String.Format(ResourceDecoder.GetString(1984638634), lsRecord, lsABSOLUTE, recurs))
 		Dialogs.DoEvents()
 		If BusyIndicator.IsCancelled() Then Exit Sub
-		Dim oKasIk As DiskModel.BlockInfo = DiskModel.NewBlock
-		If Not oThis.TryGetBlock(lsInLow, oKasIk) Then Exit Sub
+		Dim oBlock As DiskModel.BlockInfo = DiskModel.NewBlock
+		If Not oThis.TryGetBlock(lsRecord, oBlock) Then Exit Sub
 		' Byte 510 may be 85 or 222 and byte 511 may be 170, 187 or 173, in any pairing. This
 		' accepts more than IsValidBootSector does.
-		If Not oKasIk.Bytes(510) = 85 AndAlso Not oKasIk.Bytes(510) = 222 Then Exit Sub
-		If Not oKasIk.Bytes(511) = 170 AndAlso Not oKasIk.Bytes(511) = 187 AndAlso Not oKasIk.Bytes(511) = 173 Then Exit Sub
+		If Not oBlock.Bytes(510) = 85 AndAlso Not oBlock.Bytes(510) = 222 Then Exit Sub
+		If Not oBlock.Bytes(511) = 170 AndAlso Not oBlock.Bytes(511) = 187 AndAlso Not oBlock.Bytes(511) = 173 Then Exit Sub
 		Dim oEparEntries(3) As MbrPartitionSlot
 
 		' Every slot is validated before any is used, so one bad slot rejects the whole block and
 		' nothing from it reaches the output lists.
-		For nooMur = 0 To 3
-			With oEparEntries(nooMur)
-				Dim iSifatEpar As Byte = oKasIk.Bytes(446 + (nooMur * 16))
-				.PartitionType = oKasIk.Bytes(446 + (nooMur * 16) + 4)
+		For iSlot = 0 To 3
+			With oEparEntries(iSlot)
+				Dim iStatus As Byte = oBlock.Bytes(446 + (iSlot * 16))
+				.PartitionType = oBlock.Bytes(446 + (iSlot * 16) + 4)
 				' Field offsets within each 16-byte slot: status at +0, type at +4, start at +8,
 				' count at +12. Start and count are multiplied before the integer division, so
 				' with oThis.BytesPerSector = 4096 a start of 2048 becomes 2048 * 4096 \ 512 = 16384.
-				.StartSector = BitConverter.ToUInt32(oKasIk.Bytes, (446 + (nooMur * 16) + 8)) * oThis.BytesPerSector \ 512
-				.SectorCount = BitConverter.ToUInt32(oKasIk.Bytes, (446 + (nooMur * 16) + 12)) * oThis.BytesPerSector \ 512
-				ErrorLogger.Log(ResourceDecoder.GetString(1984638708), nooMur, .PartitionType, .StartSector, .SectorCount)
+				.StartSector = BitConverter.ToUInt32(oBlock.Bytes, (446 + (iSlot * 16) + 8)) * oThis.BytesPerSector \ 512
+				.SectorCount = BitConverter.ToUInt32(oBlock.Bytes, (446 + (iSlot * 16) + 12)) * oThis.BytesPerSector \ 512
+				ErrorLogger.Log(ResourceDecoder.GetString(1984638708), iSlot, .PartitionType, .StartSector, .SectorCount)
 				' An empty slot must be all zero: a zero type with any start, count or status byte
 				' rejects the block.
 				If .PartitionType = 0 Then
 					If .StartSector > 0 OrElse .SectorCount > 0 Then Exit Sub
-					If iSifatEpar <> 0 Then Exit Sub
+					If iStatus <> 0 Then Exit Sub
 				' A used slot needs a start in 1..oThis.Length, at least 63 sectors, and a status
 				' byte of 0 or 128.
-				ElseIf .StartSector = 0 OrElse .StartSector > oThis.Length OrElse .SectorCount < 63 OrElse (iSifatEpar <> 0 AndAlso iSifatEpar <> 128) Then
+				ElseIf .StartSector = 0 OrElse .StartSector > oThis.Length OrElse .SectorCount < 63 OrElse (iStatus <> 0 AndAlso iStatus <> 128) Then
 					Exit Sub
 				End If
 			End With
 		Next
 
 		' Reported once, at the top of a chain found away from block 0.
-		If lsInLow <> 0 AndAlso recurs = 0 Then Reporter.Report(ResourceDecoder.GetString(1984638667), lsInLow, oThis.Name)
-		For nooMur = 0 To 3
-			With oEparEntries(nooMur)
+		If lsRecord <> 0 AndAlso recurs = 0 Then Reporter.Report(ResourceDecoder.GetString(1984638667), lsRecord, oThis.Name)
+		For iSlot = 0 To 3
+			With oEparEntries(iSlot)
 				If .PartitionType = 0 Then Continue For
 				If .PartitionType = &H5 Or .PartitionType = 15 Then
 					' Types &H5 and 15 chain to another boot record. At the first level lsABSOLUTE
 					' becomes the extended partition's start and deeper levels keep it, so each
 					' link is relative to that outer start. For example, with the extended
 					' partition at 1000 and a link start of 500, the next block read is 1500.
-					ScanMbrChain(oThis, lsABSOLUTE + .StartSector, If(recurs = 0, lsABSOLUTE + .StartSector, lsABSOLUTE), alSeenByAMDerivative, alSeenByAMDerivative2, recurs + 1, bBerpura)
+					ScanMbrChain(oThis, lsABSOLUTE + .StartSector, If(recurs = 0, lsABSOLUTE + .StartSector, lsABSOLUTE), alLinuxParts, alParts, recurs + 1, bIncludeAll)
 					Continue For
 				End If
-				Dim sNaam As String = PartitionTypes.GetMbrTypeDescription(.PartitionType)
+				Dim sName As String = PartitionTypes.GetMbrTypeDescription(.PartitionType)
 				Select Case .PartitionType
-					' These types go to alSeenByAMDerivative, and their ends go to oThis.PartitionEnds,
-					' whatever bBerpura is.
+					' These types go to alLinuxParts, and their ends go to oThis.PartitionEnds,
+					' whatever bIncludeAll is.
 					Case &H83, &H8E, &HFD
-						alSeenByAMDerivative.Add(New LayoutParser.ItemReference(lsInLow + .StartSector, .SectorCount, oThis, String.Empty, String.Empty))
-						Dim lEndonos As Int64 = lsInLow + .StartSector + .SectorCount
-						If Not CBool(oThis.PartitionEnds.Contains(lEndonos)) Then oThis.PartitionEnds.Add(lEndonos)
+						alLinuxParts.Add(New LayoutParser.ItemReference(lsRecord + .StartSector, .SectorCount, oThis, String.Empty, String.Empty))
+						Dim lEnd As Int64 = lsRecord + .StartSector + .SectorCount
+						If Not oThis.PartitionEnds.Contains(lEnd) Then oThis.PartitionEnds.Add(lEnd)
 				End Select
 
-				' When bBerpura is False, types &H42 and 253 are left out of
-				' alSeenByAMDerivative2. So are types whose description contains the keyword.
-				If Not bBerpura Then
+				' When bIncludeAll is False, types &H42 and 253 are left out of alParts. So
+				' are types whose description contains the keyword.
+				If Not bIncludeAll Then
 					Select Case .PartitionType
 						Case &H42, 253
 							Continue For
 					End Select
 
-					If sNaam.Contains(ResourceDecoder.GetString(1984652426)) Then Continue For
+					If sName.Contains(ResourceDecoder.GetString(1984652426)) Then Continue For
 				End If
 				' &HEE is the protective entry of a GPT disk and is never listed as a partition.
 				If .PartitionType = &HEE Then Continue For
 
-				' Logical entries are relative to the boot record that holds them (lsInLow), not
+				' Logical entries are relative to the boot record that holds them (lsRecord), not
 				' to lsABSOLUTE.
-				Dim oThat As New LayoutParser.ItemReference(lsInLow + .StartSector, .SectorCount, oThis, sNaam, String.Empty)
+				Dim oThat As New LayoutParser.ItemReference(lsRecord + .StartSector, .SectorCount, oThis, sName, String.Empty)
 				oThat.SetRole(DiskModel.SectionRole.DataStartupFirmaware)
-				alSeenByAMDerivative2.Add(oThat)
+				alParts.Add(oThat)
 
-				ErrorLogger.Log(String.Format(ResourceDecoder.GetString(1984638498), lsInLow, nooMur, (lsInLow + .StartSector), Dialogs.FormatSize(.SectorCount * 512), sNaam, .StartSector))
+				ErrorLogger.Log(String.Format(ResourceDecoder.GetString(1984638498), lsRecord, iSlot, (lsRecord + .StartSector), Dialogs.FormatSize(.SectorCount * 512), sName, .StartSector))
 
 			End With
 
@@ -301,59 +301,58 @@ Friend Module PartitionTypes
 			Case Else : Return String.Format(ResourceDecoder.GetString(1984637059), typeCode)
 		End Select
 	End Function
-	Friend Function ScanVolumeRanges(ByVal alInput As List(Of DiskModel.DiskSection), ByVal oParent As List(Of DiskModel.DiskSection), ByVal bupuSembiLLii_GimanaYa_KalauBegitu__AmbiL_Semuaa As Boolean) As List(Of DiskModel.DiskSection)
-		Dim oup As New List(Of DiskModel.DiskSection)
-		Dim ayEparGua As New List(Of DiskModel.DiskSection)
+	Friend Function ScanVolumeRanges(ByVal alInput As List(Of DiskModel.DiskSection), ByVal alLinuxParts As List(Of DiskModel.DiskSection), ByVal bIncludeAll As Boolean) As List(Of DiskModel.DiskSection)
+		Dim alFound As New List(Of DiskModel.DiskSection)
+		Dim alChain As New List(Of DiskModel.DiskSection)
 		Trace.Assert(alInput IsNot Nothing, ResourceDecoder.GetString(1984637146))
-		For Each omah As DiskModel.DiskSection In alInput
-			Dim nanem As DiskModel.DiskSection = omah
-			ErrorLogger.Log(nanem.Name)
-			' Every block 0..8192 is tried as a boot record, 8193 calls per section. ayEparGua is
-			' cleared each time so oup gets each block's results once, while oParent accumulates
-			' across all calls.
+		For Each oSection As DiskModel.DiskSection In alInput
+			ErrorLogger.Log(oSection.Name)
+			' Every block 0..8192 is tried as a boot record, 8193 calls per section. alChain is
+			' cleared each time so alFound gets each block's results once, while alLinuxParts
+			' accumulates across all calls.
 			For iEpar As Int64 = 0 To 8192
-				ayEparGua.Clear()
-				ScanMbrChain(nanem, iEpar, iEpar, oParent, ayEparGua, 0, bupuSembiLLii_GimanaYa_KalauBegitu__AmbiL_Semuaa)
-				oup.AddRange(ayEparGua)
-				For Each oTurun As DiskModel.DiskSection In ayEparGua
-					Dim endolos As Int64 = CType(oTurun, LayoutParser.ItemReference).Start + CType(oTurun, LayoutParser.ItemReference).Length
-					If Not nanem.PartitionEnds.Contains(endolos) Then nanem.PartitionEnds.Add(endolos)
+				alChain.Clear()
+				ScanMbrChain(oSection, iEpar, iEpar, alLinuxParts, alChain, 0, bIncludeAll)
+				alFound.AddRange(alChain)
+				For Each oPart As DiskModel.DiskSection In alChain
+					Dim lEnd As Int64 = CType(oPart, LayoutParser.ItemReference).Start + CType(oPart, LayoutParser.ItemReference).Length
+					If Not oSection.PartitionEnds.Contains(lEnd) Then oSection.PartitionEnds.Add(lEnd)
 				Next
 			Next
 		Next
-		Return oup
+		Return alFound
 	End Function
-	Friend Function ReadPartitionEntries(lalInput As List(Of DiskModel.DiskSection)) As List(Of DiskModel.DiskSection)
-		Dim alUO As New List(Of DiskModel.DiskSection)
+	Friend Function ReadPartitionEntries(alInput As List(Of DiskModel.DiskSection)) As List(Of DiskModel.DiskSection)
+		Dim alFound As New List(Of DiskModel.DiskSection)
 		Dim oDsk As DiskModel.BlockInfo = DiskModel.NewBlock
 		Dim p As PartitionHeader
-		For Each oBulion In lalInput
+		For Each oSection In alInput
 			' Blocks 0..1000 are tried, each as two 256-byte entries at offsets 0 and 256.
-			For iBulatan As Integer = 0 To 1000
+			For iBlock As Integer = 0 To 1000
 				Dialogs.DoEvents()
-				If BusyIndicator.IsCancelled() Then Return alUO
-				If oBulion.TryGetBlock(iBulatan, oDsk) Then
+				If BusyIndicator.IsCancelled() Then Return alFound
+				If oSection.TryGetBlock(iBlock, oDsk) Then
 					p = New PartitionHeader
-					For iMbulatan As Integer = 0 To 1
-						oDsk.ReadStructure(iMbulatan * 256, Marshal.SizeOf(p), p)
+					For iHalf As Integer = 0 To 1
+						oDsk.ReadStructure(iHalf * 256, Marshal.SizeOf(p), p)
 						If p.IsValid() Then
-							' An entry that passes oBulion.Length is skipped; one may end exactly at it.
-							If p.GetStartOffset() + p.GetLength() > oBulion.Length Then
-								ErrorLogger.Log(ResourceDecoder.GetString(1984637132), p.GetStartOffset(), p.GetLength(), oBulion.Length)
+							' An entry that passes oSection.Length is skipped; one may end exactly at it.
+							If p.GetStartOffset() + p.GetLength() > oSection.Length Then
+								ErrorLogger.Log(ResourceDecoder.GetString(1984637132), p.GetStartOffset(), p.GetLength(), oSection.Length)
 								Continue For
 							End If
-							Dim oBalik As New LayoutParser.ItemReference(p.GetStartOffset(), p.GetLength(), oBulion, p.GetLabel() & ResourceDecoder.GetString(1984652899) & p.GetPartitionTypeName(), String.Empty)
-							oBalik.SetRole(DiskModel.SectionRole.DataBackup)
-							alUO.Add(oBalik)
-							Dim endolos As Int64 = oBalik.Start + oBalik.Length
-							If Not oBulion.PartitionEnds.Contains(endolos) Then oBulion.PartitionEnds.Add(endolos)
+							Dim oPart As New LayoutParser.ItemReference(p.GetStartOffset(), p.GetLength(), oSection, p.GetLabel() & ResourceDecoder.GetString(1984652899) & p.GetPartitionTypeName(), String.Empty)
+							oPart.SetRole(DiskModel.SectionRole.DataBackup)
+							alFound.Add(oPart)
+							Dim lEnd As Int64 = oPart.Start + oPart.Length
+							If Not oSection.PartitionEnds.Contains(lEnd) Then oSection.PartitionEnds.Add(lEnd)
 							ErrorLogger.Log(ResourceDecoder.GetString(1984636970))
 						End If
 					Next
 				End If
 			Next
 		Next
-		Return alUO
+		Return alFound
 	End Function
 	Friend Function IsValidBootSector(ByVal ay As DiskModel.BlockInfo) As Boolean
 		If ay.Bytes(510) = 85 AndAlso ay.Bytes(511) = 170 Then Return True
