@@ -10,23 +10,6 @@ Friend Module Dialogs
     MessageBox.Show(owner, text, owner.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
   End Sub
 
-  Friend NotInheritable Class ItemSet(Of T)
-    Private ReadOnly _items As New HashSet(Of T)
-
-    Friend Function Contains(ByVal item As T) As Boolean
-      Return _items.Contains(item)
-    End Function
-
-    Friend Sub Add(ByVal item As T)
-      _items.Add(item)
-    End Sub
-  End Class
-
-  ' Lets the window repaint during a long scan.
-  Friend Sub DoEvents()
-    Application.DoEvents()
-  End Sub
-
   ' A big-endian field that was loaded as little-endian.
   Friend Function FromBigEndian(ByVal value As UInt32) As Long
     Dim bytes() As Byte = BitConverter.GetBytes(value)

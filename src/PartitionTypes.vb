@@ -103,7 +103,7 @@ Friend Module PartitionTypes
 				alOfs.Add(iSekt)
 			Next
 			For Each iOfs As Long In alOfs
-				Dialogs.DoEvents()
+				Application.DoEvents()
 				' On cancel, the partitions found so far are returned, without the final duplicate
 				' removal.
 				If BusyIndicator.IsCancelled() Then Return alFound
@@ -138,7 +138,7 @@ Friend Module PartitionTypes
 		Return alFound
 	End Function
 	Private Sub RemoveDuplicates(alInput As List(Of LayoutParser.ItemReference))
-		Dim ayGuid As New Dialogs.ItemSet(Of String)
+		Dim ayGuid As New HashSet(Of String)
 		Dim iNit As Integer = 0
 		' Keeps the first item for each Key. The index does not advance after a removal,
 		' because the next item has moved into place.
@@ -152,7 +152,7 @@ Friend Module PartitionTypes
 		Loop
 	End Sub
 	Private Sub RemoveDuplicates(alInput As List(Of DiskModel.DiskSection))
-		Dim ayGuid As New Dialogs.ItemSet(Of String)
+		Dim ayGuid As New HashSet(Of String)
 		Dim iNit As Integer = 0
 		Do While iNit < alInput.Count
 			If ayGuid.Contains(alInput(iNit).Key) Then
@@ -193,7 +193,7 @@ Friend Module PartitionTypes
 		' The depth limit stops a chain whose links point back to an earlier record.
 		If recurs > MaxForCircularReference Then Exit Sub
 		If recurs > 0 OrElse lsRecord = 0 Then ErrorLogger.Log(String.Format(ResourceDecoder.GetString(1984638634), lsRecord, lsABSOLUTE, recurs))
-		Dialogs.DoEvents()
+		Application.DoEvents()
 		If BusyIndicator.IsCancelled() Then Exit Sub
 		Dim oBlock As DiskModel.BlockInfo = DiskModel.NewBlock
 		If Not oThis.TryGetBlock(lsRecord, oBlock) Then Exit Sub
@@ -329,7 +329,7 @@ Friend Module PartitionTypes
 		For Each oSection In alInput
 			' Blocks 0..1000 are tried, each as two 256-byte entries at offsets 0 and 256.
 			For iBlock As Integer = 0 To 1000
-				Dialogs.DoEvents()
+				Application.DoEvents()
 				If BusyIndicator.IsCancelled() Then Return alFound
 				If oSection.TryGetBlock(iBlock, oDsk) Then
 					p = New PartitionHeader
@@ -468,7 +468,7 @@ Friend Module PartitionTypes
 			If EndLba <= StartLba Then Return False
 			' Spans above 2199023255552 (2^41) sectors are rejected.
 			If EndLba - StartLba > 2199023255552D Then Return False
-			Dim aa As New Dialogs.ItemSet(Of String)
+			Dim aa As New HashSet(Of String)
 			aa.Add(ResourceDecoder.GetString(1984641099))
 			aa.Add(ResourceDecoder.GetString(1984641950))
 			aa.Add(ResourceDecoder.GetString(1984642033))
@@ -498,7 +498,7 @@ Friend Module PartitionTypes
 		End Function
 		Friend Function IsDataPartition() As Boolean
 			Try
-				Dim aymule As New Dialogs.ItemSet(Of String)
+				Dim aymule As New HashSet(Of String)
 				aymule.Add(ResourceDecoder.GetString(1984641950))
 				aymule.Add(ResourceDecoder.GetString(1984641988))
 				aymule.Add(ResourceDecoder.GetString(1984641688))
