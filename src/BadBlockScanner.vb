@@ -25,13 +25,13 @@ Friend Module BadBlockScanner
             Dim BlocksPerChunk As Long
 
             Dim BaseBlock As Long = _firstBlock
-            Dim FilesRemaining As Long = _lastBlock - _firstBlock + 1
+            Dim BlocksRemaining As Long = _lastBlock - _firstBlock + 1
             Dim BadBlockCount As Long = 0
 
-            Do While FilesRemaining > 0
+            Do While BlocksRemaining > 0
 
                 ' At most 512 blocks of 512 bytes each, so a chunk is at most 256 KiB.
-                BlocksPerChunk = Math.Min(FilesRemaining, 512)
+                BlocksPerChunk = Math.Min(BlocksRemaining, 512)
 
                 Dim BufferSize As Long = BlocksPerChunk * 512
                 ' The buffer is only reallocated when the chunk size changes, which happens for a
@@ -92,7 +92,7 @@ Friend Module BadBlockScanner
                 End If
 
                 BaseBlock += BlocksPerChunk
-                FilesRemaining -= BlocksPerChunk
+                BlocksRemaining -= BlocksPerChunk
 
                 SyncLock Dialogs.[syncLock]
                     _statusText = String.Format(LocalizationHelper.TranslateText(My.Resources.Status_Checking), 100.0 * BaseBlock / CType(_device, IDevice).TotalBlocks(), BadBlockCount)
